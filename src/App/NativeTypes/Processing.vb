@@ -1,0 +1,237 @@
+Imports System.Runtime.InteropServices
+Namespace App.NativeTypes
+    Friend Structure SearchResultRecord
+        Public Handle As IntPtr
+        Public Width As Integer
+        Public Height As Integer
+        Public Offset As Integer
+        Public Scale As Single
+        Public Size As App.NativeTypes.Geometry.Dimensions
+        Public Origin As tLcSnus6NFFvW0OUZQJ.Vector2
+
+    End Structure
+End Namespace
+Namespace App.NativeTypes.Geometry
+    Friend Structure Dimensions
+        Public Columns As Integer
+        Public Rows As Integer
+    End Structure
+End Namespace
+Namespace App.NativeTypes.FileData
+    ''' <summary>
+    ''' Fields are laid out in declaration order with Unicode strings, so reordering, adding or
+    ''' resizing a field changes the native layout this structure must match.
+    ''' </summary>
+    <StructLayout(LayoutKind.Sequential, CharSet:=System.Runtime.InteropServices.CharSet.Unicode)> _
+    Friend Structure NativeFindData
+        Public Identity As App.NativeTypes.Identity.ClassIdentity
+        Public Created As UUUXr5skg5n5AoxxNrN.FileTime
+        Public DataPointer As IntPtr
+        Public Flags As Integer
+        ''' <summary>
+        ''' ByValTStr marshals as an inline fixed buffer of SizeConst characters, counting the
+        ''' terminating null, so at most 31 characters fit and longer names are cut off on the way
+        ''' to native code.
+        ''' </summary>
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=32)> Public ShortName As String
+        ''' <summary>
+        ''' Same fixed-buffer rule, so at most 255 characters survive marshalling.
+        ''' </summary>
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=256)> Public FullName As String
+        Public Size As Long
+        Public Status As Integer
+        Public Code As Integer
+        Public Index As Integer
+        Public Count As Integer
+    End Structure
+End Namespace
+Namespace App.NativeTypes.Identity
+    Friend Structure ClassIdentity
+        Public Token As IntPtr
+        Public ClassId As System.Guid
+    End Structure
+End Namespace
+Namespace App.Filters
+    Friend Module FilterRegistration
+#Region "IFilter_Registration"
+        ''' <summary>
+        ''' ExactSpelling stops the marshaller from trying "A" or "W" suffixed names. The Int32 is
+        ''' the HRESULT from DllRegisterServer, where zero means success and negative values mean
+        ''' failure. The DLL is only looked up when the function is first called, so a missing file
+        ''' surfaces then as DllNotFoundException.
+        ''' </summary>
+        <DllImport("offfilt.dll", EntryPoint:="DllRegisterServer", ExactSpelling:=True, CharSet:=System.Runtime.InteropServices.CharSet.Ansi,  _
+        SetLastError:=True)> _
+        Private Function Reg_offfilt() As Int32
+        End Function
+        <DllImport("PDFFILT.dll", EntryPoint:="DllRegisterServer", ExactSpelling:=True, CharSet:=System.Runtime.InteropServices.CharSet.Ansi,  _
+         SetLastError:=True)> _
+         Private Function Reg_PDFFILT() As Int32
+        End Function
+
+        <DllImport("rtffilt.dll", EntryPoint:="DllRegisterServer", ExactSpelling:=True, CharSet:=System.Runtime.InteropServices.CharSet.Ansi,  _
+         SetLastError:=True)> _
+         Private Function Reg_rtffilt() As Int32
+        End Function
+
+        <DllImport("nlhtml.dll", EntryPoint:="DllRegisterServer", ExactSpelling:=True, CharSet:=System.Runtime.InteropServices.CharSet.Ansi,  _
+         SetLastError:=True)> _
+         Private Function Reg_nlhtml() As Int32
+        End Function
+
+
+        <DllImport("htmfilt.dll", EntryPoint:="DllRegisterServer", ExactSpelling:=True, CharSet:=System.Runtime.InteropServices.CharSet.Ansi,  _
+         SetLastError:=True)> _
+         Private Function Reg_htmfilt() As Int32
+        End Function
+
+#End Region
+
+#Region "IFilter_Find"
+
+        Friend Sub Check_IFilters()
+
+
+        End Sub
+        Friend Function IsIFilterAvailable(ByVal ext As String) As Boolean
+            Return True
+        End Function
+
+#End Region
+    End Module
+End Namespace
+#Region "IFilterTest"
+Namespace App.TextExtraction
+    Friend Module TextExtractor
+        ''' <summary>
+        ''' 10 * 1024 * 1024 = 10485760.
+        ''' </summary>
+        Friend Const MaxExtractionBytes As Integer = 10485760  '''10mb
+        ''' <summary>
+        ''' 4 * 1024 * 1024 = 4194304 characters.
+        ''' </summary>
+        Friend Const DefaultCharLimit As Integer = 4194304
+        ''' <summary>
+        ''' 2 * 1024 * 1024 = 2097152, half of DefaultCharLimit.
+        ''' </summary>
+        Friend Const SmallCharLimit As Integer = 2097152
+        Friend IsInitialized As Boolean
+        Friend IsTextExtractionEnabled As Boolean
+        Friend IsFilterRegistered As Boolean
+        Friend IsLoggingEnabled As Boolean
+        Friend IsCacheEnabled As Boolean
+#Region "IFilterTest"
+
+        ''' <summary>
+        ''' Results come back through the ByRef parameters. The default upper limit is 50 * 1024 *
+        ''' 1024 = 52428800 bytes and the lower one 1024 bytes. Both are Integer while FileSize is
+        ''' Long, so no limit above about 2 GiB can be expressed.
+        ''' </summary>
+        Friend Function Test_Document(ByVal File_Type As Byte, ByVal CompletePath As String, ByVal FileSize As Long, ByRef ret_contval As Int32,  _
+                                      ByRef ret_rudeInds As String, ByRef ret_encrypted As Byte, ByRef ret_Msg As Byte, _
+                                      Optional ByVal ParsedFlNameRating As Int32 = 0, Optional ByVal TestTextContent As Boolean = True,  _
+                                      Optional ByVal SkinTestImages As Boolean = True, Optional ByVal SkinTestVids As Boolean = True,  _
+                                      Optional ByVal CharLimmit As Integer = DefaultCharLimit, Optional ByVal tmp_area As String = "",  _
+                                      Optional ByVal Extraction_Upper_Limmit As Integer = 50 * 1024 * 1024,  _
+                                      Optional ByVal Extraction_Lower_Limmit As Integer = 1 * 1024, _
+                                      Optional ByVal GetTextContentOnly As Boolean = False, Optional ByRef Ret_TextContent As String = "") As Int32
+
+
+            Return 0
+
+        End Function
+
+
+#End Region
+
+        Public Function rem_rudeInds_duplcates(ByVal rdInds As String) As String
+
+            Return Nothing
+        End Function
+
+#Region "InnerTest"
+
+        Private Function Get_IFilterText(ByVal CompletePath As String, ByRef Ret_TextContent As String, Optional ByVal ChrLimmit As Integer = DefaultCharLimit, Optional ByVal FileSize As Long = 0) As Integer
+
+            Return 0
+
+        End Function
+#End Region
+    End Module
+End Namespace
+#End Region
+Namespace App.Security
+    Friend Module StringCipher
+        Friend Const DefaultKey As String = "REPLACE_WITH_ENCRYPTION_KEY"
+        Friend Function EncryptString128Bit(ByVal vstrTextToBeEncrypted As String, ByVal vstrEncryptionKey As String) As String
+            Return Nothing
+        End Function
+        'Function used to decrypt
+        Friend Function DecryptString128Bit(ByVal vstrStringToBeDecrypted As String, ByVal vstrDecryptionKey As String) As String
+            Return Nothing
+        End Function
+
+
+        Private Function StripNullCharacters(ByVal vstrStringWithNulls As String) As String
+
+
+
+            Return Nothing
+        End Function
+        Private Function Replace_Illgeal_chars(ByVal encString As String) As String
+            Return Nothing
+        End Function
+        Private Function Restore_Illgeal_chars(ByVal encString As String) As String
+            Return Nothing
+        End Function
+
+    End Module
+End Namespace
+Namespace App.MediaTypes
+    Friend Module MediaTypeResolver
+        Friend ExtensionTable As ExtensionEntry()
+
+        Friend Function getExtension(ByVal Path As String) As String
+
+
+            Return Nothing
+        End Function
+
+        Friend Function mediaTypeConst(ByVal tp As Byte) As Byte
+            Return 0
+
+        End Function
+        'func for determing the category of a file
+        Friend Function Get_Type_From_FileName(ByVal Path As String) As Byte
+
+            Return 0
+
+        End Function
+        Friend Function Get_Type_From_Extension(ByVal Ext As String) As Byte
+            Return 0
+        End Function
+        Friend Function fillExtArr(ByRef Any_Arr As ExtensionEntry()) As Integer
+            Return 0
+        End Function
+        ''' <summary>
+        ''' ByRef lets the callee hand back a different array instance, and the caller then sees
+        ''' that new array.
+        ''' </summary>
+        Private Sub add_to_ExtArr(ByRef arr As ExtensionEntry(), ByVal ext As String, ByVal cata As Byte, ByVal tp As Byte, ByVal act_state As Boolean)
+        End Sub
+        Friend Function getExtFromType(ByVal tp As Byte) As String
+            Return Nothing
+        End Function
+        ''' <summary>
+        ''' This is a value type, so reading an element from ExtensionTable yields a copy. Changes
+        ''' only stick when written through the array index.
+        ''' </summary>
+        Friend Structure ExtensionEntry
+            Public Extension As String
+            Public Category As Byte
+            Public MediaType As Byte
+            Public IsActive As Boolean
+
+        End Structure
+    End Module
+End Namespace

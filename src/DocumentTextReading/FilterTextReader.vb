@@ -1,0 +1,54 @@
+Namespace DocumentTextReading
+''' <summary>
+''' Holds a COM document filter and a file reader, and releases both when disposed.
+''' </summary>
+Friend Class FilterTextReader
+    Inherits System.IO.TextReader
+
+    Private _filter As HyperTest_1.EPocalipse.IFilter.IFilter
+    Private _disposed As Boolean
+    Private _reader As NativeRecord
+    Private _init As Boolean
+    Private _chunk As Char()
+
+    Public Overrides Sub Close()
+        Me.Dispose(True)
+    End Sub
+
+    ''' <summary>
+    ''' The _disposed flag makes a second Close or Dispose skip the release work; the base Dispose
+    ''' still runs every time.
+    ''' </summary>
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing AndAlso Not Me._disposed Then
+            If Me._filter IsNot Nothing Then
+                ' The COM filter is released before the file reader is disposed.
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(Me._filter)
+                Me._filter = Nothing
+                GC.SuppressFinalize(Me)
+            End If
+            If Me._reader IsNot Nothing Then
+                Me._reader.Dispose()
+            End If
+            Me._disposed = True
+        End If
+
+        MyBase.Dispose(disposing)
+    End Sub
+
+    Public Overrides Function Read(ByVal array__1 As Char(), ByVal offset As Integer, ByVal count As Integer) As Integer
+        Return 0
+    End Function
+
+    Public Sub New(ByVal fileName As String)
+        Me._filter = FilterLoading.FilterLoader.LoadFilter(fileName)
+
+        Me._disposed = False
+        ' ReadWrite sharing lets the file open even while another process holds it for writing.
+        Dim infile As System.IO.FileStream = New System.IO.FileStream(fileName, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite)
+        Me._reader = New NativeRecord(infile)
+        Me._init = True
+        Me._chunk = New Char(1023) {}
+    End Sub
+End Class
+End Namespace

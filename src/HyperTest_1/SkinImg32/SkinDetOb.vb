@@ -1,0 +1,25 @@
+Imports HyperTest_1.All_lm
+
+Namespace HyperTest_1.SkinImg32
+Public Module SkinDetOb
+
+    ''' <summary>
+    ''' Same parameter list as the 64-bit variant; results reach the caller only through RetError
+    ''' and any ByRef arguments actually supplied.
+    ''' </summary>
+    Public Function Test_SKin32(CompletePath As String, _
+                             ByRef RetError As String, _
+                             Optional ByRef ret_WD As Integer = 0, _
+                             Optional ByRef ret_HT As Integer = 0, _
+                             Optional ByVal start_fraction As Single = 0.1, _
+                             Optional ByVal target_frames As Integer = 1, _
+                               Optional ByVal step_secs As Double = 2, _
+                                Optional ByVal TempFolder As String = "", _
+                                Optional ByRef ret_tmpName As String = "", _
+                                                   Optional ByVal restrictVID_WD_smaller As Integer = 0, _
+                                                              Optional ByVal restrictVID_HT_smaller As Integer = 0) As Integer
+        Return 0
+    End Function
+
+End Module
+End Namespace

@@ -1,0 +1,30 @@
+Imports HyperTest_1.All_lm
+
+
+Imports HyperTest_1.EPocalipse.IFilter
+
+
+Namespace HyperTest_1.SkinVidLm
+Public Module SkinDetOb32
+
+    ''' <summary>
+    ''' Shares its name with Skinlm.Test_SKin32, so a caller importing both namespaces must qualify
+    ''' the call. Omitted ByRef outputs receive temporaries and are discarded.
+    ''' </summary>
+    Public Function Test_SKin32(CompletePath As String, _
+                             ByRef RetError As String, _
+                             Optional ByRef ret_WD As Integer = 0, _
+                             Optional ByRef ret_HT As Integer = 0, _
+                             Optional ByVal start_fraction As Single = 0.1, _
+                             Optional ByVal target_frames As Integer = 1, _
+                               Optional ByVal step_secs As Double = 2, _
+                                Optional ByVal TempFolder As String = "", _
+                                Optional ByRef ret_tmpName As String = "", _
+                                                   Optional ByVal restrictVID_WD_smaller As Integer = 0, _
+                                                              Optional ByVal restrictVID_HT_smaller As Integer = 0) As Integer
+        Return 0
+    End Function
+
+   
+End Module
+End Namespace

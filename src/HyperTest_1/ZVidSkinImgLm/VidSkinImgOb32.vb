@@ -1,0 +1,10 @@
+Namespace HyperTest_1.ZVidSkinImgLm
+Public Module VidSkinImgOb32
+    ''' <summary>
+    ''' Test_SKin64 and Test_SkinVid32 both end here. It returns 0 and writes no ByRef output.
+    ''' </summary>
+    Public Function Test_SKinDoc32(ByVal CompletePath As String, ByRef RetError As String, Optional ByRef ret_WD As Integer = 0, Optional ByRef ret_HT As Integer = 0, Optional ByVal start_fraction As Single = 0.1F, Optional ByVal target_frames As Integer = 1, Optional ByVal step_secs As Double = 2, Optional ByVal TempFolder As String = "", Optional ByRef ret_tmpName As String = "", Optional ByVal restrictVID_WD_smaller As Integer = 0, Optional ByVal restrictVID_HT_smaller As Integer = 0) As Integer
+        Return 0
+    End Function
+End Module
+End Namespace
