@@ -10,6 +10,16 @@ Namespace DirectShowFilters
 Friend Module FilterGraphHelper
 
     ''' <summary>
+    ''' The media categories of the extension table and of the rating.
+    ''' </summary>
+    Friend Enum MediaKind As Byte
+        HT_MEDIA_TYPE_UNK = 0
+        HT_MEDIA_TYPE_IMG = 1
+        HT_MEDIA_TYPE_VID = 2
+        HT_MEDIA_TYPE_DOC = 3
+    End Enum
+
+    ''' <summary>
     ''' HRESULT success means the high bit is clear, so any value of zero or more succeeded. Test
     ''' for success with a sign check, because comparing to S_OK alone would reject the
     ''' informational codes below.
