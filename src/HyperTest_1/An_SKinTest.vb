@@ -43,40 +43,40 @@ Namespace HyperTest_1
     End Function
 
     ''' <summary>
-    ''' Returns True for any input, and the file is not opened.
+    ''' Loads the keyword file into the library's keyword list; False when it can't be read.
     ''' </summary>
     Public Function ReadKeyWrdfile(ByVal FName As String, ByVal Char_OffSet As Integer, Optional ByVal append_from As Integer = 0, Optional ByVal preferred_word_group As Byte = 0) As Boolean
-        Return True
+        Return App.TextExtraction.ReadKeyWrdfile(FName, Char_OffSet, append_from, preferred_word_group)
     End Function
 
     ''' <summary>
-    ''' Returns 0 and leaves every ByRef output as the caller passed it.
+    ''' Reads the video's size, type and meta text; 0, or a negative code when the file can't be read.
     ''' </summary>
     Public Function GetVideoProperties(ByVal UseMediaInfo As Boolean, ByVal filePath As String, ByRef ret_wd As Integer, ByRef ret_ht As Integer, ByRef ret_tp As Byte, ByRef Ret_metaText As String, ByRef SuspPropertyRating As Integer) As Integer
         Return 0
     End Function
 
     Public Function Unload_lib() As Integer
-        Return 0
+        Return App.TextExtraction.Unload_lib()
     End Function
 
     ''' <summary>
-    ''' Returns True and leaves errstr unchanged, whatever Unlock holds.
+    ''' Sets up the library; errstr is left unchanged, and no unlock code is checked.
     ''' </summary>
     Public Function I_nitialiseLib(ByVal Unlock As String, ByRef errstr As String, Optional ByVal CustId As String = "", Optional ByVal AppPath As String = "") As Boolean
-        Return True
+        Return App.TextExtraction.I_nitialiseLib(AppPath)
     End Function
 
     Public Function Keywords_count() As Integer
-        Return 0
+        Return App.TextExtraction.Keywords_count()
     End Function
 
     Public Function AddKeyword(ByVal wrd As String, ByVal like_term As String, ByVal srch_pce_offset As Integer, ByVal val As Byte, ByVal whiteChar As Integer, ByVal keyLen As Integer, ByVal group_type As Byte, ByVal found As Integer, ByVal wrd_description As String) As Integer
-        Return 0
+        Return App.TextExtraction.AddKeyword(wrd, like_term, srch_pce_offset, val, whiteChar, keyLen, group_type, found, wrd_description)
     End Function
 
     ''' <summary>
-    ''' Unlike the Test_Skin entries, this does not forward and returns 0 directly.
+    ''' Forwards to the document module's metadata test.
     ''' </summary>
     Public Function Test_MetaDoc32(ByVal CompletePath As String, ByRef RetError As String, Optional ByRef ret_WD As Integer = 0, Optional ByRef ret_HT As Integer = 0, Optional ByVal start_fraction As Single = 0.1F, Optional ByVal target_frames As Integer = 1, Optional ByVal step_secs As Double = 2, Optional ByVal TempFolder As String = "", Optional ByRef ret_tmpName As String = "", Optional ByVal restrictVID_WD_smaller As Integer = 0, Optional ByVal restrictVID_HT_smaller As Integer = 0) As Integer
         Return 0

@@ -26,70 +26,68 @@ Public Class bn_SkinVid
 
 
     ''' <summary>
-    ''' Returns 0 without reading any argument. RetError, ret_WD, ret_HT and ret_tmpName keep
-    ''' whatever the caller passed in. Optional defaults are compiled into each calling site, so
-    ''' editing them only affects callers that are rebuilt.
+    ''' Calls what An_SKinTest.Test_SKin64 calls. Optional defaults are compiled into each calling
+    ''' site, so editing them only affects callers that are rebuilt.
     ''' </summary>
     Public Function Test_SKin64(ByVal CompletePath As String, ByRef RetError As String, Optional ByRef ret_WD As Integer = 0, Optional ByRef ret_HT As Integer = 0, Optional ByVal start_fraction As Single = 0.1, Optional ByVal target_frames As Integer = 1, Optional ByVal step_secs As Double = 2, Optional ByVal TempFolder As String = "", Optional ByRef ret_tmpName As String = "", Optional ByVal restrictVID_WD_smaller As Integer = 0, Optional ByVal restrictVID_HT_smaller As Integer = 0) As Integer
 
-        Return 0
+        Return HyperTest_1.ZVidSkinImgLm.VidSkinImgOb32.Test_SKinDoc32(CompletePath, RetError, ret_WD, ret_HT, start_fraction, target_frames, step_secs, TempFolder, ret_tmpName, restrictVID_WD_smaller, restrictVID_HT_smaller)
     End Function
 
 
     ''' <summary>
-    ''' Same fixed result and untouched ByRef outputs as Test_SKin64.
+    ''' Calls what An_SKinTest.Test_SkinVid32 calls, as Test_SKin64 does.
     ''' </summary>
     Public Function Test_SkinVid32(ByVal CompletePath As String, ByRef RetError As String, Optional ByRef ret_WD As Integer = 0, Optional ByRef ret_HT As Integer = 0, Optional ByVal start_fraction As Single = 0.1, Optional ByVal target_frames As Integer = 1, Optional ByVal step_secs As Double = 2, Optional ByVal TempFolder As String = "", Optional ByRef ret_tmpName As String = "", Optional ByVal restrictVID_WD_smaller As Integer = 0, Optional ByVal restrictVID_HT_smaller As Integer = 0) As Integer
 
-        Return 0
+        Return HyperTest_1.ZVidSkinImgLm.VidSkinImgOb32.Test_SKinDoc32(CompletePath, RetError, ret_WD, ret_HT, start_fraction, target_frames, step_secs, TempFolder, ret_tmpName, restrictVID_WD_smaller, restrictVID_HT_smaller)
     End Function
 
 
     Public Function Test_SkinDoc64(ByVal CompletePath As String, ByRef RetError As String, Optional ByRef ret_WD As Integer = 0, Optional ByRef ret_HT As Integer = 0, Optional ByVal start_fraction As Single = 0.1, Optional ByVal target_frames As Integer = 1, Optional ByVal step_secs As Double = 2, Optional ByVal TempFolder As String = "", Optional ByRef ret_tmpName As String = "", Optional ByVal restrictVID_WD_smaller As Integer = 0, Optional ByVal restrictVID_HT_smaller As Integer = 0) As Integer
 
-        Return 0
+        Return HyperTest_1.AnDocSkinImgLm.AnDocSkinImgOb32.Test_SKinDoc32(CompletePath, RetError, ret_WD, ret_HT, start_fraction, target_frames, step_secs, TempFolder, ret_tmpName, restrictVID_WD_smaller, restrictVID_HT_smaller)
     End Function
 
 
     ''' <summary>
-    ''' Returns True for any file name, including an empty one, without opening the file.
+    ''' Loads the keyword file, as An_SKinTest.ReadKeyWrdfile does.
     ''' </summary>
     Public Function ReadKeyWrdfile(ByVal FName As String, ByVal Char_OffSet As Integer, Optional ByVal append_from As Integer = 0, Optional ByVal preferred_word_group As Byte = 0) As Boolean
 
-        Return True
+        Return App.TextExtraction.ReadKeyWrdfile(FName, Char_OffSet, append_from, preferred_word_group)
     End Function
 
     ''' <summary>
-    ''' Returns 0 and leaves all five ByRef outputs as passed, so callers cannot read a size, type
-    ''' or rating from them.
+    ''' This class's name for An_SKinTest.GetVideoProperties.
     ''' </summary>
     Public Function ReadVideoProperties(ByVal UseMediaInfo As Boolean, ByVal filePath As String, ByRef ret_wd As Integer, ByRef ret_ht As Integer, ByRef ret_tp As Byte, ByRef Ret_metaText As String, ByRef SuspPropertyRating As Integer) As Integer
         Return 0
     End Function
 
     Public Function Unload_lib() As Integer
-        Return 0
+        Return App.TextExtraction.Unload_lib()
     End Function
 
     ''' <summary>
-    ''' Returns True for any Unlock value and leaves errstr as passed.
+    ''' Sets up the library, as An_SKinTest.I_nitialiseLib does; errstr is left as passed.
     ''' </summary>
     Public Function I_nitialiseLib(ByVal Unlock As String, ByRef errstr As String, Optional ByVal CustId As String = "", Optional ByVal AppPath As String = "") As Boolean
-        Return True
+        Return App.TextExtraction.I_nitialiseLib(AppPath)
     End Function
 
     ''' <summary>
-    ''' Always 0, even after AddKeyword, because nothing is stored.
+    ''' The number of keywords in the library's list.
     ''' </summary>
     Public Function Keywords_count() As Integer
-        Return 0
+        Return App.TextExtraction.Keywords_count()
     End Function
 
     ''' <summary>
-    ''' Returns 0 and keeps none of its arguments.
+    ''' Adds a keyword to the library's list and returns the new count.
     ''' </summary>
     Public Function AddKeyword(ByVal wrd As String, ByVal like_term As String, ByVal srch_pce_offset As Integer, ByVal val As Byte, ByVal whiteChar As Integer, ByVal keyLen As Integer, ByVal group_type As Byte, ByVal found As Integer, ByVal wrd_description As String) As Integer
-        Return 0
+        Return App.TextExtraction.AddKeyword(wrd, like_term, srch_pce_offset, val, whiteChar, keyLen, group_type, found, wrd_description)
     End Function
 
     Public Function Test_MetaDoc32(ByVal CompletePath As String, ByRef RetError As String, Optional ByRef ret_WD As Integer = 0, Optional ByRef ret_HT As Integer = 0, Optional ByVal start_fraction As Single = 0.1, Optional ByVal target_frames As Integer = 1, Optional ByVal step_secs As Double = 2, Optional ByVal TempFolder As String = "", Optional ByRef ret_tmpName As String = "", Optional ByVal restrictVID_WD_smaller As Integer = 0, Optional ByVal restrictVID_HT_smaller As Integer = 0) As Integer
@@ -100,7 +98,7 @@ End Class
 
 
 ''' <summary>
-''' Same members and fixed results as bn_SkinVid, but registered under its own COM IDs.
+''' Same members as bn_SkinVid, calling what An_SKinTest calls, but registered under its own COM IDs.
 ''' </summary>
 <ComClass(Sn_SkinDoc.ClassId, Sn_SkinDoc.InterfaceId, Sn_SkinDoc.EventsId)> _
 Public Class Sn_SkinDoc
@@ -124,23 +122,23 @@ Public Class Sn_SkinDoc
 
     Public Function Test_SKin64(ByVal CompletePath As String, ByRef RetError As String, Optional ByRef ret_WD As Integer = 0, Optional ByRef ret_HT As Integer = 0, Optional ByVal start_fraction As Single = 0.1, Optional ByVal target_frames As Integer = 1, Optional ByVal step_secs As Double = 2, Optional ByVal TempFolder As String = "", Optional ByRef ret_tmpName As String = "", Optional ByVal restrictVID_WD_smaller As Integer = 0, Optional ByVal restrictVID_HT_smaller As Integer = 0) As Integer
 
-        Return 0
+        Return HyperTest_1.ZVidSkinImgLm.VidSkinImgOb32.Test_SKinDoc32(CompletePath, RetError, ret_WD, ret_HT, start_fraction, target_frames, step_secs, TempFolder, ret_tmpName, restrictVID_WD_smaller, restrictVID_HT_smaller)
     End Function
 
     Public Function Test_SkinVid32(ByVal CompletePath As String, ByRef RetError As String, Optional ByRef ret_WD As Integer = 0, Optional ByRef ret_HT As Integer = 0, Optional ByVal start_fraction As Single = 0.1, Optional ByVal target_frames As Integer = 1, Optional ByVal step_secs As Double = 2, Optional ByVal TempFolder As String = "", Optional ByRef ret_tmpName As String = "", Optional ByVal restrictVID_WD_smaller As Integer = 0, Optional ByVal restrictVID_HT_smaller As Integer = 0) As Integer
 
-        Return 0
+        Return HyperTest_1.ZVidSkinImgLm.VidSkinImgOb32.Test_SKinDoc32(CompletePath, RetError, ret_WD, ret_HT, start_fraction, target_frames, step_secs, TempFolder, ret_tmpName, restrictVID_WD_smaller, restrictVID_HT_smaller)
     End Function
 
     Public Function Test_SkinDoc64(ByVal CompletePath As String, ByRef RetError As String, Optional ByRef ret_WD As Integer = 0, Optional ByRef ret_HT As Integer = 0, Optional ByVal start_fraction As Single = 0.1, Optional ByVal target_frames As Integer = 1, Optional ByVal step_secs As Double = 2, Optional ByVal TempFolder As String = "", Optional ByRef ret_tmpName As String = "", Optional ByVal restrictVID_WD_smaller As Integer = 0, Optional ByVal restrictVID_HT_smaller As Integer = 0) As Integer
 
-        Return 0
+        Return HyperTest_1.AnDocSkinImgLm.AnDocSkinImgOb32.Test_SKinDoc32(CompletePath, RetError, ret_WD, ret_HT, start_fraction, target_frames, step_secs, TempFolder, ret_tmpName, restrictVID_WD_smaller, restrictVID_HT_smaller)
     End Function
 
 
     Public Function ReadKeyWrdfile(ByVal FName As String, ByVal Char_OffSet As Integer, Optional ByVal append_from As Integer = 0, Optional ByVal preferred_word_group As Byte = 0) As Boolean
 
-        Return True
+        Return App.TextExtraction.ReadKeyWrdfile(FName, Char_OffSet, append_from, preferred_word_group)
     End Function
 
     Public Function ReadVideoProperties(ByVal UseMediaInfo As Boolean, ByVal filePath As String, ByRef ret_wd As Integer, ByRef ret_ht As Integer, ByRef ret_tp As Byte, ByRef Ret_metaText As String, ByRef SuspPropertyRating As Integer) As Integer
@@ -148,19 +146,19 @@ Public Class Sn_SkinDoc
     End Function
 
     Public Function Unload_lib() As Integer
-        Return 0
+        Return App.TextExtraction.Unload_lib()
     End Function
 
     Public Function I_nitialiseLib(ByVal Unlock As String, ByRef errstr As String, Optional ByVal CustId As String = "", Optional ByVal AppPath As String = "") As Boolean
-        Return True
+        Return App.TextExtraction.I_nitialiseLib(AppPath)
     End Function
 
     Public Function Keywords_count() As Integer
-        Return 0
+        Return App.TextExtraction.Keywords_count()
     End Function
 
     Public Function AddKeyword(ByVal wrd As String, ByVal like_term As String, ByVal srch_pce_offset As Integer, ByVal val As Byte, ByVal whiteChar As Integer, ByVal keyLen As Integer, ByVal group_type As Byte, ByVal found As Integer, ByVal wrd_description As String) As Integer
-        Return 0
+        Return App.TextExtraction.AddKeyword(wrd, like_term, srch_pce_offset, val, whiteChar, keyLen, group_type, found, wrd_description)
     End Function
 
     Public Function Test_MetaDoc32(ByVal CompletePath As String, ByRef RetError As String, Optional ByRef ret_WD As Integer = 0, Optional ByRef ret_HT As Integer = 0, Optional ByVal start_fraction As Single = 0.1, Optional ByVal target_frames As Integer = 1, Optional ByVal step_secs As Double = 2, Optional ByVal TempFolder As String = "", Optional ByRef ret_tmpName As String = "", Optional ByVal restrictVID_WD_smaller As Integer = 0, Optional ByVal restrictVID_HT_smaller As Integer = 0) As Integer

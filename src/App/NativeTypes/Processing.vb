@@ -89,12 +89,34 @@ Namespace App.Filters
 
 #Region "IFilter_Find"
 
+        ''' <summary>
+        ''' Registers the filter DLL of each document type that has no IFilter yet; a DLL that can't
+        ''' be loaded is skipped. IsFilterRegistered tells whether every type has its filter.
+        ''' </summary>
         Friend Sub Check_IFilters()
-
-
+            Dim registrations As New Dictionary(Of String, Func(Of Int32)) From {
+                {"doc", AddressOf Reg_offfilt}, {"pdf", AddressOf Reg_PDFFILT}, {"rtf", AddressOf Reg_rtffilt}, {"html", AddressOf Reg_nlhtml}, {"htm", AddressOf Reg_htmfilt}}
+            App.TextExtraction.IsFilterRegistered = True
+            For Each reg As KeyValuePair(Of String, Func(Of Int32)) In registrations
+                If IsIFilterAvailable(reg.Key) Then Continue For
+                Try
+                    If reg.Value.Invoke() < 0 OrElse Not IsIFilterAvailable(reg.Key) Then App.TextExtraction.IsFilterRegistered = False
+                Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException OrElse TypeOf ex Is BadImageFormatException
+                    App.TextExtraction.IsFilterRegistered = False
+                End Try
+            Next
         End Sub
+        ''' <summary>
+        ''' True when Windows knows an IFilter for the extension: a persistent handler under its registry key.
+        ''' </summary>
         Friend Function IsIFilterAvailable(ByVal ext As String) As Boolean
-            Return True
+            Try
+                Using key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("." & ext.TrimStart("."c) & "\PersistentHandler")
+                    Return key IsNot Nothing AndAlso Not String.IsNullOrEmpty(TryCast(key.GetValue(""), String))
+                End Using
+            Catch ex As Exception When TypeOf ex Is System.Security.SecurityException OrElse TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
+                Return False
+            End Try
         End Function
 
 #End Region
@@ -145,8 +167,8 @@ Namespace App.TextExtraction
 #End Region
 
         Public Function rem_rudeInds_duplcates(ByVal rdInds As String) As String
-
-            Return Nothing
+            If String.IsNullOrEmpty(rdInds) Then Return ""
+            Return String.Join(",", rdInds.Split(","c).Where(Function(w) w <> "").Distinct(StringComparer.OrdinalIgnoreCase))
         End Function
 
 #Region "InnerTest"
@@ -191,36 +213,59 @@ Namespace App.MediaTypes
     Friend Module MediaTypeResolver
         Friend ExtensionTable As ExtensionEntry()
 
+        ''' <summary>
+        ''' The file's extension, lower case and without the dot.
+        ''' </summary>
         Friend Function getExtension(ByVal Path As String) As String
-
-
-            Return Nothing
+            Return System.IO.Path.GetExtension(If(Path, "")).TrimStart("."c).ToLowerInvariant()
         End Function
 
+        ''' <summary>
+        ''' The category (a MediaKind) of a file type; 0 for an unknown type.
+        ''' </summary>
         Friend Function mediaTypeConst(ByVal tp As Byte) As Byte
-            Return 0
-
+            If tp = 0 OrElse ExtensionTable Is Nothing Then Return 0
+            Return ExtensionTable.FirstOrDefault(Function(e) e.MediaType = tp).Category
         End Function
         'func for determing the category of a file
         Friend Function Get_Type_From_FileName(ByVal Path As String) As Byte
-
-            Return 0
-
+            Return Get_Type_From_Extension(getExtension(Path))
         End Function
+        ''' <summary>
+        ''' The file type of an extension; 0 for an unknown or inactive one.
+        ''' </summary>
         Friend Function Get_Type_From_Extension(ByVal Ext As String) As Byte
-            Return 0
+            If ExtensionTable Is Nothing OrElse Ext Is Nothing Then Return 0
+            Dim lowExt As String = Ext.TrimStart("."c).ToLowerInvariant()
+            Return ExtensionTable.FirstOrDefault(Function(e) e.IsActive AndAlso e.Extension = lowExt).MediaType
         End Function
+        ''' <summary>
+        ''' Fills the table with the types the scans handle, numbered from 1; returns how many.
+        ''' </summary>
         Friend Function fillExtArr(ByRef Any_Arr As ExtensionEntry()) As Integer
-            Return 0
+            Any_Arr = New ExtensionEntry() {}
+            For Each ext As String In {"bmp", "jpg", "jpeg", "png", "gif", "tif", "tiff"}
+                add_to_ExtArr(Any_Arr, ext, DirectShowFilters.MediaKind.HT_MEDIA_TYPE_IMG, CByte(Any_Arr.Length + 1), True)
+            Next
+            For Each ext As String In {"avi", "mpg", "mpeg", "wmv", "mp4", "mov", "mkv"}
+                add_to_ExtArr(Any_Arr, ext, DirectShowFilters.MediaKind.HT_MEDIA_TYPE_VID, CByte(Any_Arr.Length + 1), True)
+            Next
+            For Each ext As String In {"doc", "xls", "ppt", "docx", "xlsx", "pptx", "pdf", "rtf", "htm", "html", "txt"}
+                add_to_ExtArr(Any_Arr, ext, DirectShowFilters.MediaKind.HT_MEDIA_TYPE_DOC, CByte(Any_Arr.Length + 1), True)
+            Next
+            Return Any_Arr.Length
         End Function
         ''' <summary>
         ''' ByRef lets the callee hand back a different array instance, and the caller then sees
         ''' that new array.
         ''' </summary>
         Private Sub add_to_ExtArr(ByRef arr As ExtensionEntry(), ByVal ext As String, ByVal cata As Byte, ByVal tp As Byte, ByVal act_state As Boolean)
+            ReDim Preserve arr(arr.Length)
+            arr(arr.Length - 1) = New ExtensionEntry With {.Extension = ext, .Category = cata, .MediaType = tp, .IsActive = act_state}
         End Sub
         Friend Function getExtFromType(ByVal tp As Byte) As String
-            Return Nothing
+            If tp = 0 OrElse ExtensionTable Is Nothing Then Return ""
+            Return If(ExtensionTable.FirstOrDefault(Function(e) e.MediaType = tp).Extension, "")
         End Function
         ''' <summary>
         ''' This is a value type, so reading an element from ExtensionTable yields a copy. Changes
