@@ -25,3 +25,27 @@ Public MustInherit Class LibraryTest
         Directory.Delete(Dir, True)
     End Sub
 End Class
+
+Public Module Pictures
+    ''' <summary>
+    ''' A PNG (or the format the name asks for) of one colour, the left part of it skin-coloured.
+    ''' </summary>
+    Public Function DrawImage(ByVal file As String, ByVal skinShare As Double, Optional ByVal width As Integer = 64, Optional ByVal height As Integer = 48) As String
+        Using bmp As New System.Drawing.Bitmap(width, height)
+            Using g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(bmp)
+                g.Clear(System.Drawing.Color.FromArgb(40, 90, 200))
+                g.FillRectangle(New System.Drawing.SolidBrush(System.Drawing.Color.FromArgb(224, 172, 140)), 0, 0, CInt(width * skinShare), height)
+            End Using
+            bmp.Save(file, If(file.EndsWith(".jpg"), System.Drawing.Imaging.ImageFormat.Jpeg, System.Drawing.Imaging.ImageFormat.Png))
+        End Using
+        Return file
+    End Function
+
+    Public Function ImageBytes(ByVal skinShare As Double, ByVal ext As String) As Byte()
+        Dim f As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ext)
+        DrawImage(f, skinShare)
+        Dim bytes As Byte() = File.ReadAllBytes(f)
+        File.Delete(f)
+        Return bytes
+    End Function
+End Module

@@ -15,8 +15,16 @@ Partial Friend Module SuspicionRater
                                   Optional ByVal txt_cont_val As Integer = 0, _
                                   Optional ByVal FolderName_SuspVal As Integer = 0) As Integer
 
-        ' The rating is 0 for any inputs.
-        Return 0
+        Dim rating As Integer
+        Select Case media_type
+            Case MediaKind.HT_MEDIA_TYPE_IMG, MediaKind.HT_MEDIA_TYPE_VID
+                rating = SkinPerc + DefaultWeight * (FileNam_SuspVal + FolderName_SuspVal)
+            Case MediaKind.HT_MEDIA_TYPE_DOC
+                rating = SkinPerc + DefaultWeight * (FileNam_SuspVal + FolderName_SuspVal) + txt_cont_val
+            Case Else
+                rating = DefaultWeight * (FileNam_SuspVal + FolderName_SuspVal)
+        End Select
+        Return Math.Max(0, Math.Min(100, rating))
 
     End Function 'GetSuspRating
 
