@@ -1,3 +1,4 @@
+Imports System.Diagnostics
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
@@ -47,5 +48,19 @@ Public Module Pictures
         Dim bytes As Byte() = File.ReadAllBytes(f)
         File.Delete(f)
         Return bytes
+    End Function
+End Module
+
+Public Module Videos
+    ''' <summary>
+    ''' A four-second video made with ffmpeg from one of its lavfi sources, such as color=c=0xE0AC8C.
+    ''' </summary>
+    Public Function MakeVideo(ByVal file As String, ByVal lavfiSource As String, Optional ByVal title As String = "") As String
+        Dim args As String = "-v error -y -f lavfi -i " & lavfiSource & ":s=160x120:d=4 -pix_fmt yuv420p " & If(title = "", "", "-metadata title=""" & title & """ ") & """" & file & """"
+        Using p As Process = Process.Start(New ProcessStartInfo("ffmpeg", args) With {.UseShellExecute = False})
+            p.WaitForExit()
+            Assert.Equal(0, p.ExitCode)
+        End Using
+        Return file
     End Function
 End Module

@@ -1,5 +1,6 @@
 Imports HyperTest_1.ComInterface
 Imports HyperTest_1.DirectShowLib
+Imports System.Runtime.InteropServices
 
 
 Namespace DirectShowFilters
@@ -62,26 +63,37 @@ Friend Module FilterGraphHelper
     Private Sub WaitForTransition(ByRef graphBuilder As IFilterGraph2, _
                                   ByVal TransState As OpTuH6MUM5iS09lkWw.TransitionState, _
                                   Optional ByVal sleepMs As Integer = 80)
-
+        Dim state As OpTuH6MUM5iS09lkWw.TransitionState
+        For i As Integer = 1 To SINGLE_MARGIN_CLAMP
+            If CType(graphBuilder, IMediaControl).GetState(sleepMs, state) = S_OK AndAlso state = TransState Then Exit Sub
+            Threading.Thread.Sleep(sleepMs)
+        Next
     End Sub
 
     Private Function List_filters(ByRef graphBuilder As IFilterGraph2) As String
 
-        ' Returns Nothing, not an empty string, so callers must check for Nothing before using the
-        ' result as text.
-        Return Nothing
+        ' The names of the graph's filters, comma separated.
+        Dim names As New List(Of String)
+        Dim filters As IEnumFilters = Nothing
+        Dim one(0) As IBaseFilter
+        If graphBuilder Is Nothing OrElse graphBuilder.EnumFilters(filters) < 0 Then Return ""
+        Do While filters.Next(1, one, IntPtr.Zero) = S_OK
+            Dim info As New FilterInfo()
+            If one(0).QueryFilterInfo(info) >= 0 Then names.Add(info.achName)
+        Loop
+        Return String.Join(", ", names)
 
     End Function '  List_filters
 
     ' ////////////////////////////////////////////////////////////////////////////////
     Private Sub WaitForPause(ByVal mediaControl As IMediaControl, _
                             Optional ByVal sleepMs As Integer = 80)
-
+        WaitForTransition(CType(mediaControl, IFilterGraph2), OpTuH6MUM5iS09lkWw.TransitionState.Paused, sleepMs)
     End Sub
 
     ' ////////////////////////////////////////////////////////////////////////////////
     Private Sub TurnOffRendererSyncSource(ByRef graphBuilder As IFilterGraph2)
-
+        CType(graphBuilder, IMediaFilter).SetSyncSource(Nothing)
     End Sub
 
     ' ////////////////////////////////////////////////////////////////////////////////
@@ -121,8 +133,87 @@ Friend Module FilterGraphHelper
                                         Optional restrictVID_HT_smaller As Integer = 0 _
                                         ) As Integer
 
-        ' Always returns S_OK. RetError, ret_WD, ret_HT and ret_tmpName are not assigned here.
-        Return CInt(S_OK)
+        ' A source filter and an RGB24 sample grabber in one graph. Returns the highest skin
+        ' percentage of the frames (S_OK with F_Mode GET_SIZE_ONLY), or a negative code with RetError.
+        Dim graph As IFilterGraph2 = Nothing, source As IBaseFilter = Nothing, grabber As ISampleGrabber = Nothing
+        Dim mt As New AMMediaType()
+        Dim best As Integer = -1, bestFrame As System.Drawing.Bitmap = Nothing
+        Try
+            graph = CType(New FilterGraph(), IFilterGraph2)
+            Dim hr As Integer = graph.AddSourceFilter(CompletePath, "Source", source)
+            If hr < 0 Then RetError = "No source filter can read the file (hr 0x" & Hex(hr) & ")" : Return SkinScanning.StatusFailed
+            grabber = CType(New SampleGrabber(), ISampleGrabber)
+            mt.majorType = MediaType.Video : mt.subType = MediaSubType.RGB24 : mt.formatType = FormatType.VideoInfo
+            grabber.SetMediaType(mt)
+            graph.AddFilter(CType(grabber, IBaseFilter), "Grabber")
+            If HasAnyOutputPins(source, RyRTjaol5msOPdLbwC.PinDirection.Output, MediaType.Video) = 0 Then RetError = "The file has no video stream" : Return SkinScanning.StatusFailed
+            hr = graph.Connect(ByDirectionAndType(source, RyRTjaol5msOPdLbwC.PinDirection.Output, MediaType.Video), ByDirectionAndType(CType(grabber, IBaseFilter), RyRTjaol5msOPdLbwC.PinDirection.Input, Guid.Empty))
+            If hr < 0 Then RetError = "Cannot connect the video to the grabber (hr 0x" & Hex(hr) & "); filters: " & List_filters(graph) : Return SkinScanning.StatusFailed
+            If grabber.GetConnectedMediaType(mt) < 0 Then RetError = "The grabber has no media type" : Return SkinScanning.StatusFailed
+            Dim vih As VideoInfoHeader = CType(Marshal.PtrToStructure(mt.formatPtr, GetType(VideoInfoHeader)), VideoInfoHeader)
+            ret_WD = vih.BmiHeader.Width
+            ret_HT = Math.Abs(vih.BmiHeader.Height)
+            If ret_WD < restrictVID_WD_smaller OrElse ret_HT < restrictVID_HT_smaller Then RetError = "The video is too small: " & ret_WD & "x" & ret_HT : Return SkinScanning.StatusFailed
+            If F_Mode = Frame_Mode.GET_SIZE_ONLY Then Return S_OK
+
+            grabber.SetBufferSamples(True)
+            TurnOffRendererSyncSource(graph)
+            Dim control As IMediaControl = CType(graph, IMediaControl), seeking As IMediaSeeking = CType(graph, IMediaSeeking)
+            Dim duration As Long
+            seeking.GetDuration(duration)
+            Dim stride As Integer = (ret_WD * 3 + 3) And Not 3
+            For i As Integer = 0 To Math.Max(target_frames, 1) - 1
+                Dim pos As Long = CLng(duration * start_fraction + i * step_secs * 10000000.0)
+                If i > 0 AndAlso pos >= duration Then Exit For
+                seeking.SetPositions(New DsLong(pos), AMSeekingSeekingFlags.AbsolutePositioning, Nothing, AMSeekingSeekingFlags.NoPositioning)
+                control.Pause()
+                WaitForPause(control)
+                Dim size As Integer = 0
+                If grabber.GetCurrentBuffer(size, IntPtr.Zero) >= 0 AndAlso size >= stride * ret_HT Then
+                    Dim buffer As IntPtr = Marshal.AllocCoTaskMem(size)
+                    Try
+                        grabber.GetCurrentBuffer(size, buffer)
+                        ' The buffer holds bottom-up BGR rows; the Bitmap takes them top-down.
+                        Dim rows(size - 1) As Byte
+                        Marshal.Copy(buffer, rows, 0, size)
+                        Dim frame As New System.Drawing.Bitmap(ret_WD, ret_HT, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+                        Dim data As System.Drawing.Imaging.BitmapData = frame.LockBits(New System.Drawing.Rectangle(0, 0, ret_WD, ret_HT), System.Drawing.Imaging.ImageLockMode.WriteOnly, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+                        For y As Integer = 0 To ret_HT - 1
+                            Marshal.Copy(rows, (ret_HT - 1 - y) * stride, IntPtr.Add(data.Scan0, y * data.Stride), ret_WD * 3)
+                        Next
+                        frame.UnlockBits(data)
+                        Dim wd, ht As Integer, tp As Byte, meta As String = ""
+                        Dim skin As Integer = SkinScanning.SkinScan_via_dotnet_GdiPlus(CompletePath, wd, ht, tp, False, meta, frame)
+                        If skin > best Then
+                            best = skin
+                            If bestFrame IsNot Nothing Then bestFrame.Dispose()
+                            bestFrame = frame
+                        Else
+                            frame.Dispose()
+                        End If
+                    Finally
+                        Marshal.FreeCoTaskMem(buffer)
+                    End Try
+                End If
+                control.Stop()
+                WaitForTransition(graph, OpTuH6MUM5iS09lkWw.TransitionState.Stopped)
+            Next
+            If best < 0 Then RetError = "No frame could be grabbed; filters: " & List_filters(graph) : Return SkinScanning.StatusFailed
+            If TempFolder <> "" Then
+                ret_tmpName = Path.Combine(TempFolder, Path.GetFileNameWithoutExtension(CompletePath) & "_frame.jpg")
+                bestFrame.Save(ret_tmpName, System.Drawing.Imaging.ImageFormat.Jpeg)
+            End If
+            Return best
+        Catch ex As Exception When TypeOf ex Is COMException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is IOException OrElse TypeOf ex Is ArgumentException OrElse TypeOf ex Is ExternalException
+            RetError = "The video can't be read: " & ex.Message
+            Return SkinScanning.StatusFailed
+        Finally
+            If bestFrame IsNot Nothing Then bestFrame.Dispose()
+            DsUtils.FreeAMMediaType(mt)
+            For Each o As Object In {grabber, source, graph}
+                If o IsNot Nothing AndAlso Marshal.IsComObject(o) Then Marshal.ReleaseComObject(o)
+            Next
+        End Try
 
     End Function
 
@@ -130,16 +221,29 @@ Friend Module FilterGraphHelper
     Public Function ByDirectionAndType(ByVal vSource As IBaseFilter, _
                                        ByVal vDir As RyRTjaol5msOPdLbwC.PinDirection, ByVal MediaType As Guid) As IPin
 
-        ' Returns Nothing for every filter, direction and media type, so callers must check before
-        ' using the pin.
+        ' The first pin of that direction offering that major type (any type for Guid.Empty), or Nothing.
+        Dim pins As IEnumPins = Nothing
+        Dim pin(0) As IPin
+        If vSource Is Nothing OrElse vSource.EnumPins(pins) < 0 Then Return Nothing
+        Do While pins.Next(1, pin, IntPtr.Zero) = S_OK
+            Dim dir As RyRTjaol5msOPdLbwC.PinDirection
+            If pin(0).QueryDirection(dir) < 0 OrElse dir <> vDir Then Continue Do
+            If MediaType = Guid.Empty Then Return pin(0)
+            Dim types As IEnumMediaTypes = Nothing
+            Dim mt(0) As AMMediaType
+            If pin(0).EnumMediaTypes(types) < 0 Then Continue Do
+            Do While types.Next(1, mt, IntPtr.Zero) = S_OK
+                If mt(0).majorType = MediaType Then Return pin(0)
+            Loop
+        Loop
         Return Nothing
     End Function
     ' ////////////////////////////////////////////////////////////////////////////////
     Public Function HasAnyOutputPins(ByVal vSource As IBaseFilter, _
                                ByVal vDir As RyRTjaol5msOPdLbwC.PinDirection, ByVal MediaType As Guid) As Integer
 
-        ' Returns 0 for every argument.
-        Return CInt(0)
+        ' 1 when the filter has a pin of that direction and major type, else 0.
+        Return If(ByDirectionAndType(vSource, vDir, MediaType) Is Nothing, 0, 1)
 
     End Function
 

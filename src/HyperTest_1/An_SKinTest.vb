@@ -53,7 +53,7 @@ Namespace HyperTest_1
     ''' Reads the video's size, type and meta text; 0, or a negative code when the file can't be read.
     ''' </summary>
     Public Function GetVideoProperties(ByVal UseMediaInfo As Boolean, ByVal filePath As String, ByRef ret_wd As Integer, ByRef ret_ht As Integer, ByRef ret_tp As Byte, ByRef Ret_metaText As String, ByRef SuspPropertyRating As Integer) As Integer
-        Return 0
+        Return DirectShowFilters.MediaInfoReader.GetVideoProperties(UseMediaInfo, filePath, ret_wd, ret_ht, ret_tp, Ret_metaText, SuspPropertyRating)
     End Function
 
     Public Function Unload_lib() As Integer

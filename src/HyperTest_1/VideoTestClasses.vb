@@ -62,7 +62,7 @@ Public Class bn_SkinVid
     ''' This class's name for An_SKinTest.GetVideoProperties.
     ''' </summary>
     Public Function ReadVideoProperties(ByVal UseMediaInfo As Boolean, ByVal filePath As String, ByRef ret_wd As Integer, ByRef ret_ht As Integer, ByRef ret_tp As Byte, ByRef Ret_metaText As String, ByRef SuspPropertyRating As Integer) As Integer
-        Return 0
+        Return DirectShowFilters.MediaInfoReader.GetVideoProperties(UseMediaInfo, filePath, ret_wd, ret_ht, ret_tp, Ret_metaText, SuspPropertyRating)
     End Function
 
     Public Function Unload_lib() As Integer
@@ -142,7 +142,7 @@ Public Class Sn_SkinDoc
     End Function
 
     Public Function ReadVideoProperties(ByVal UseMediaInfo As Boolean, ByVal filePath As String, ByRef ret_wd As Integer, ByRef ret_ht As Integer, ByRef ret_tp As Byte, ByRef Ret_metaText As String, ByRef SuspPropertyRating As Integer) As Integer
-        Return 0
+        Return DirectShowFilters.MediaInfoReader.GetVideoProperties(UseMediaInfo, filePath, ret_wd, ret_ht, ret_tp, Ret_metaText, SuspPropertyRating)
     End Function
 
     Public Function Unload_lib() As Integer
