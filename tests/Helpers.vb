@@ -33,10 +33,14 @@ Public Module Pictures
     ''' </summary>
     Public Function DrawImage(ByVal file As String, ByVal skinShare As Double, Optional ByVal width As Integer = 64, Optional ByVal height As Integer = 48) As String
         Using bmp As New System.Drawing.Bitmap(width, height)
-            Using g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(bmp)
-                g.Clear(System.Drawing.Color.FromArgb(40, 90, 200))
-                g.FillRectangle(New System.Drawing.SolidBrush(System.Drawing.Color.FromArgb(224, 172, 140)), 0, 0, CInt(width * skinShare), height)
-            End Using
+            ' Colours vary by up to 10 a channel, so that pictures don't compress to nothing.
+            Dim rnd As New Random(1)
+            For x As Integer = 0 To width - 1
+                For y As Integer = 0 To height - 1
+                    Dim c As Integer() = If(x < CInt(width * skinShare), {224, 172, 140}, {40, 90, 200})
+                    bmp.SetPixel(x, y, System.Drawing.Color.FromArgb(c(0) + rnd.Next(-10, 11), c(1) + rnd.Next(-10, 11), c(2) + rnd.Next(-10, 11)))
+                Next
+            Next
             bmp.Save(file, If(file.EndsWith(".jpg"), System.Drawing.Imaging.ImageFormat.Jpeg, System.Drawing.Imaging.ImageFormat.Png))
         End Using
         Return file
@@ -62,5 +66,33 @@ Public Module Videos
             Assert.Equal(0, p.ExitCode)
         End Using
         Return file
+    End Function
+End Module
+
+Public Module Packages
+    ''' <summary>
+    ''' A zip package holding the given parts.
+    ''' </summary>
+    Public Function BuildPackage(ByVal file As String, ByVal parts As Dictionary(Of String, Byte())) As String
+        Using zip As System.IO.Compression.ZipArchive = System.IO.Compression.ZipFile.Open(file, System.IO.Compression.ZipArchiveMode.Create)
+            For Each part As KeyValuePair(Of String, Byte()) In parts
+                Using st As Stream = zip.CreateEntry(part.Key).Open()
+                    st.Write(part.Value, 0, part.Value.Length)
+                End Using
+            Next
+        End Using
+        Return file
+    End Function
+
+    Public Function Utf8(ByVal text As String) As Byte()
+        Return System.Text.Encoding.UTF8.GetBytes(text)
+    End Function
+
+    Public Function WordXml(ByVal text As String) As Byte()
+        Return Utf8("<w:document xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:body><w:p><w:r><w:t>" & text & "</w:t></w:r></w:p></w:body></w:document>")
+    End Function
+
+    Public Function CoreXml(ByVal title As String) As Byte()
+        Return Utf8("<cp:coreProperties xmlns:cp=""http://schemas.openxmlformats.org/package/2006/metadata/core-properties"" xmlns:dc=""http://purl.org/dc/elements/1.1/""><dc:title>" & title & "</dc:title><dc:creator>someone</dc:creator></cp:coreProperties>")
     End Function
 End Module

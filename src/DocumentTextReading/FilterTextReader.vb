@@ -36,8 +36,33 @@ Friend Class FilterTextReader
         MyBase.Dispose(disposing)
     End Sub
 
+    ''' <summary>
+    ''' The text chunks of the IFilter where there is one, else the file's own text. _init is True
+    ''' while the next chunk is still to be fetched.
+    ''' </summary>
     Public Overrides Function Read(ByVal array__1 As Char(), ByVal offset As Integer, ByVal count As Integer) As Integer
-        Return 0
+        If Me._filter Is Nothing Then Return Me._reader.Read(array__1, offset, count)
+        Const CHUNK_TEXT As Integer = 1
+        Const FILTER_S_LAST_TEXT As Integer = &H41709
+        Dim total As Integer = 0
+        Do While total < count
+            If Me._init Then
+                Dim stat As New HyperTest_1.EPocalipse.IFilter.STAT_CHUNK()
+                If Me._filter.GetChunk(stat) <> 0 Then Exit Do
+                If (stat.flags And CHUNK_TEXT) = 0 Then Continue Do
+                Me._init = False
+            End If
+            Dim length As Integer = Math.Min(count - total, Me._chunk.Length)
+            Dim hr As Integer = Me._filter.GetText(length, Me._chunk)
+            If hr < 0 Then
+                Me._init = True
+                Continue Do
+            End If
+            System.Array.Copy(Me._chunk, 0, array__1, offset + total, length)
+            total += length
+            If hr = FILTER_S_LAST_TEXT Then Me._init = True
+        Loop
+        Return total
     End Function
 
     Public Sub New(ByVal fileName As String)

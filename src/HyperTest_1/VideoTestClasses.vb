@@ -92,7 +92,7 @@ Public Class bn_SkinVid
 
     Public Function Test_MetaDoc32(ByVal CompletePath As String, ByRef RetError As String, Optional ByRef ret_WD As Integer = 0, Optional ByRef ret_HT As Integer = 0, Optional ByVal start_fraction As Single = 0.1, Optional ByVal target_frames As Integer = 1, Optional ByVal step_secs As Double = 2, Optional ByVal TempFolder As String = "", Optional ByRef ret_tmpName As String = "", Optional ByVal restrictVID_WD_smaller As Integer = 0, Optional ByVal restrictVID_HT_smaller As Integer = 0) As Integer
 
-        Return 0
+        Return HyperTest_1.AnDocSkinImgLm.AnDocSkinImgOb32.Test_MetaDoc32(CompletePath, RetError, ret_WD, ret_HT)
     End Function
 End Class
 
@@ -163,7 +163,7 @@ Public Class Sn_SkinDoc
 
     Public Function Test_MetaDoc32(ByVal CompletePath As String, ByRef RetError As String, Optional ByRef ret_WD As Integer = 0, Optional ByRef ret_HT As Integer = 0, Optional ByVal start_fraction As Single = 0.1, Optional ByVal target_frames As Integer = 1, Optional ByVal step_secs As Double = 2, Optional ByVal TempFolder As String = "", Optional ByRef ret_tmpName As String = "", Optional ByVal restrictVID_WD_smaller As Integer = 0, Optional ByVal restrictVID_HT_smaller As Integer = 0) As Integer
 
-        Return 0
+        Return HyperTest_1.AnDocSkinImgLm.AnDocSkinImgOb32.Test_MetaDoc32(CompletePath, RetError, ret_WD, ret_HT)
     End Function
 End Class
 

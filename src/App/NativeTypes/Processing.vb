@@ -142,6 +142,17 @@ Namespace App.TextExtraction
         Friend IsFilterRegistered As Boolean
         Friend IsLoggingEnabled As Boolean
         Friend IsCacheEnabled As Boolean
+
+        ''' <summary>
+        ''' ret_Msg codes of Test_Document, and its failure codes.
+        ''' </summary>
+        Friend Const DOC_MSG_OK As Byte = 0
+        Friend Const DOC_MSG_BELOW_LOWER_LIMIT As Byte = 1
+        Friend Const DOC_MSG_ABOVE_UPPER_LIMIT As Byte = 2
+        Friend Const DOC_MSG_UNREADABLE As Byte = 3
+        Friend Const DOC_MSG_NO_COMPOUND_FILES As Byte = 4
+        Friend Const ERR_OUTSIDE_LIMITS As Integer = -5
+        Friend Const ERR_UNREADABLE As Integer = -6
 #Region "IFilterTest"
 
         ''' <summary>
@@ -157,9 +168,23 @@ Namespace App.TextExtraction
                                       Optional ByVal Extraction_Upper_Limmit As Integer = 50 * 1024 * 1024,  _
                                       Optional ByVal Extraction_Lower_Limmit As Integer = 1 * 1024, _
                                       Optional ByVal GetTextContentOnly As Boolean = False, Optional ByRef Ret_TextContent As String = "") As Int32
-
-
-            Return 0
+            ret_contval = 0 : ret_rudeInds = "" : ret_encrypted = 0 : ret_Msg = DOC_MSG_OK
+            If FileSize < Extraction_Lower_Limmit Then ret_Msg = DOC_MSG_BELOW_LOWER_LIMIT : Return ERR_OUTSIDE_LIMITS
+            If FileSize > Extraction_Upper_Limmit Then ret_Msg = DOC_MSG_ABOVE_UPPER_LIMIT : Return ERR_OUTSIDE_LIMITS
+            Dim skinPerc As Integer = 0
+            Dim ext As String = App.MediaTypes.getExtFromType(File_Type)
+            Select Case ext
+                Case "docx", "xlsx", "pptx"
+                    Dim part As HyperTest_1.ComInterface.Office_xml_select = If(ext = "docx", HyperTest_1.ComInterface.Office_xml_select.XML_WORD, If(ext = "xlsx", HyperTest_1.ComInterface.Office_xml_select.XML_EXCEL, HyperTest_1.ComInterface.Office_xml_select.XML_POWERPOINT))
+                    skinPerc = OfficeXml.Test_Office_XML(part, CompletePath, ParsedFlNameRating, SkinTestImages, SkinTestVids, TestTextContent, TestTextContent, GetTextContentOnly, tmp_area,
+                                                         ret_contval, ret_rudeInds, ret_encrypted, ret_Msg, Ret_TextContent:=Ret_TextContent, CharLimmit:=CharLimmit)
+                Case Else
+                    Dim count As Integer = Get_IFilterText(CompletePath, Ret_TextContent, CharLimmit, FileSize)
+                    If count < 0 Then ret_Msg = DOC_MSG_UNREADABLE : Return ERR_UNREADABLE
+                    If TestTextContent AndAlso Not GetTextContentOnly Then ret_contval = Test_Keywords(Ret_TextContent, ret_rudeInds)
+            End Select
+            ret_rudeInds = rem_rudeInds_duplcates(ret_rudeInds)
+            Return skinPerc
 
         End Function
 
@@ -174,8 +199,21 @@ Namespace App.TextExtraction
 #Region "InnerTest"
 
         Private Function Get_IFilterText(ByVal CompletePath As String, ByRef Ret_TextContent As String, Optional ByVal ChrLimmit As Integer = DefaultCharLimit, Optional ByVal FileSize As Long = 0) As Integer
-
-            Return 0
+            Dim content As New System.Text.StringBuilder(CInt(Math.Max(0, Math.Min(FileSize, Math.Min(ChrLimmit, DefaultCharLimit)))))
+            Dim chunk(4095) As Char
+            Try
+                Using reader As New DocumentTextReading.FilterTextReader(CompletePath)
+                    Do While content.Length < ChrLimmit
+                        Dim count As Integer = reader.Read(chunk, 0, Math.Min(chunk.Length, ChrLimmit - content.Length))
+                        If count <= 0 Then Exit Do
+                        content.Append(chunk, 0, count)
+                    Loop
+                End Using
+            Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is COMException
+                Return ERR_UNREADABLE
+            End Try
+            Ret_TextContent = content.ToString()
+            Return content.Length
 
         End Function
 #End Region

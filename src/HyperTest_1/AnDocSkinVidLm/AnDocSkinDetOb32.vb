@@ -22,7 +22,7 @@ Public Module AnDocSkinDetOb32
                                 Optional ByRef ret_tmpName As String = "", _
                                                    Optional ByVal restrictVID_WD_smaller As Integer = 0, _
                                                               Optional ByVal restrictVID_HT_smaller As Integer = 0) As Integer
-        Return 0
+        Return HyperTest_1.AnDocSkinImgLm.AnDocSkinImgOb32.Test_SKinDoc32(CompletePath, RetError, ret_WD, ret_HT, start_fraction, target_frames, step_secs, TempFolder, ret_tmpName, restrictVID_WD_smaller, restrictVID_HT_smaller)
     End Function
 
 End Module
