@@ -223,17 +223,67 @@ Partial Module OfficeDocumentScanner
     ''' we have already Foundfile FileIsEncrypted and we call this
     ''' function again to verify the result and add extra info about the nature of encryption
     ''' </param>
-    ''' <returns> ERROR_SUCCESS: If successful return 0; 
-    '''HFILE_ERROR: If the function fails open call fails , getLastError
-    '''If successful return 0; 
-    '''otherwise -1 </returns>
+    ''' <returns>0 for a Word, Excel or PowerPoint file (FL_TYPE tells which); for an embedded
+    ''' file (Ole10Native), the rating of its own test; ERR_ENCRYPTED for an encrypted package;
+    ''' ERR_NO_COMPOUND_FILES where ole32 can't be loaded; otherwise ERR_UNREADABLE</returns>
     ''' <remarks></remarks>
     Friend Function Test_OLeNativeCompound(ByVal FileName As String, ByVal tmp_area As String, ByVal SkinTestImages As Boolean, ByVal SkinTestVids As Boolean, ByVal test_fl_names As Boolean, ByRef FL_TYPE As Byte,
     ByRef CATA_TYPE As Byte, ByRef RUDE_INDS As String, ByRef SUSP_META_VAL As Integer, Optional ByVal ChangeFoundKey As Boolean = False) As Integer
+        Dim stg As IStorage = Nothing, msg As Byte
+        Dim opened As Integer = OpenCompound(FileName, msg, stg)
+        If opened < 0 Then Return opened
+        Try
+            SUSP_META_VAL = App.TextExtraction.Test_Keywords(Read_SummaryInformation(stg), RUDE_INDS)
+            If ReadStream(stg, "EncryptedPackage", 8) IsNot Nothing Then Return ERR_ENCRYPTED
+            For Each kind As String() In New String()() {New String() {"WordDocument", "doc"}, New String() {"Workbook", "xls"}, New String() {"Book", "xls"}, New String() {"PowerPoint Document", "ppt"}}
+                If ReadStream(stg, kind(0), 8) Is Nothing Then Continue For
+                FL_TYPE = App.MediaTypes.Get_Type_From_Extension(kind(1))
+                CATA_TYPE = App.MediaTypes.mediaTypeConst(FL_TYPE)
+                Return 0
+            Next
+            ' An embedded file: total size (4), flags (2), its name, its source path, 4 more bytes,
+            ' a temp path with its length (4), then the data with its length (4).
+            Dim native As Byte() = ReadStream(stg, ChrW(1) & "Ole10Native", MAX_OLE_STREAM_TO_READ)
+            If native Is Nothing OrElse native.Length < 8 Then Return App.TextExtraction.ERR_UNREADABLE
+            Dim rest As Byte() = native.Skip(6).ToArray()
+            Dim charSize As Integer = DetectUni_orAscii_filename(rest)
+            Dim name As String = ReadZeroTerminated(native, 6, charSize)
+            Dim pos As Integer = 6 + (name.Length + 1) * charSize
+            pos += (ReadZeroTerminated(native, pos, charSize).Length + 1) * charSize + 4
+            If pos + 4 > native.Length Then Return App.TextExtraction.ERR_UNREADABLE
+            pos += 4 + BitConverter.ToInt32(native, pos)
+            If pos < 0 OrElse pos + 4 > native.Length Then Return App.TextExtraction.ERR_UNREADABLE
+            Dim dataLen As Integer = Math.Min(BitConverter.ToInt32(native, pos), native.Length - pos - 4)
+            name = Replace_Illegal_For_File(Path.GetFileName(name.Replace("\"c, "/"c)))
+            If test_fl_names Then SUSP_META_VAL += App.TextExtraction.Test_Keywords(name, RUDE_INDS)
+            FL_TYPE = App.MediaTypes.Get_Type_From_FileName(name)
+            CATA_TYPE = App.MediaTypes.mediaTypeConst(FL_TYPE)
+            Dim tmpFile As String = Path.Combine(tmp_area, Guid.NewGuid().ToString("N") & "_" & name)
+            File.WriteAllBytes(tmpFile, native.Skip(pos + 4).Take(Math.Max(0, dataLen)).ToArray())
+            Try
+                Dim err As String = ""
+                Select Case CATA_TYPE
+                    Case DirectShowFilters.MediaKind.HT_MEDIA_TYPE_IMG
+                        If SkinTestImages Then Return Math.Max(0, HyperTest_1.ZVidSkinImgLm.VidSkinImgOb32.Test_SKinDoc32(tmpFile, err))
+                    Case DirectShowFilters.MediaKind.HT_MEDIA_TYPE_VID
+                        If SkinTestVids Then Return Math.Max(0, HyperTest_1.ZVidSkinImgLm.VidSkinImgOb32.Test_SKinDoc32(tmpFile, err))
+                    Case DirectShowFilters.MediaKind.HT_MEDIA_TYPE_DOC
+                        Return Math.Max(0, HyperTest_1.AnDocSkinImgLm.AnDocSkinImgOb32.Test_SKinDoc32(tmpFile, err))
+                End Select
+                Return 0
+            Finally
+                File.Delete(tmpFile)
+            End Try
+        Finally
+            Marshal.ReleaseComObject(stg)
+        End Try
 
     End Function
 
     Private Function DetectUni_orAscii_filename(ByRef tmpData() As Byte) As Integer
+        ' 2 when the name is UTF-16 (a character, then a zero byte), else 1.
+        If tmpData IsNot Nothing AndAlso tmpData.Length >= 2 AndAlso tmpData(0) <> 0 AndAlso tmpData(1) = 0 Then Return 2
+        Return 1
 
     End Function
 
@@ -244,7 +294,19 @@ Partial Module OfficeDocumentScanner
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Function Replace_Illegal_For_File(ByVal encString As String) As String
+        Return String.Concat(If(encString, "").Where(Function(c) Not Path.GetInvalidFileNameChars().Contains(c) AndAlso c <> "\"c AndAlso c <> ":"c))
 
+    End Function
+
+    ''' <summary>
+    ''' The zero-terminated string at pos, of one-byte (ANSI) or two-byte (UTF-16) characters.
+    ''' </summary>
+    Private Function ReadZeroTerminated(ByRef tmpData() As Byte, ByVal pos As Integer, ByVal charSize As Integer) As String
+        Dim endPos As Integer = pos
+        Do While endPos + charSize <= tmpData.Length AndAlso (tmpData(endPos) <> 0 OrElse (charSize = 2 AndAlso tmpData(endPos + 1) <> 0))
+            endPos += charSize
+        Loop
+        Return If(charSize = 2, System.Text.Encoding.Unicode, System.Text.Encoding.Default).GetString(tmpData, pos, endPos - pos)
     End Function
 #End Region
 #Region "TestWordDOC"
@@ -276,12 +338,103 @@ Partial Module OfficeDocumentScanner
     Friend Function TestWordDOC(ByVal FileName As String, ByVal test_Content As Boolean, ByVal SkinTestImages As Boolean, ByRef Tot_RUDE_INDS As String, ByRef ContentWRDVal As Integer, ByRef IsEncrypted As Byte, ByRef Msg As Byte,
                            Optional ByVal GetTextContentOnly As Boolean = False, Optional ByRef Ret_TextContent As String = "", Optional ByVal CharLimmit As Integer = Integer.MaxValue,
                            Optional ByVal ParsedFlNameRating As Integer = 0) As Integer
+        Dim stg As IStorage = Nothing
+        Dim opened As Integer = OpenCompound(FileName, Msg, stg)
+        If opened < 0 Then Return opened
+        Try
+            Dim wordStream As IStream = OpenStreamOf(stg, "WordDocument")
+            Dim fibb As New FibData()
+            If wordStream Is Nothing OrElse ReadFIB(wordStream, fibb) < 0 Then
+                Msg = App.TextExtraction.DOC_MSG_UNREADABLE
+                Return App.TextExtraction.ERR_UNREADABLE
+            End If
+            If fibb.IsEncrypted Then
+                IsEncrypted = 1
+                If Not GetTextContentOnly Then Return 0
+            End If
+            Dim docBytes As Byte() = Nothing
+            SeekIstream(wordStream, 0)
+            ReadBytesFrom_IStream(wordStream, docBytes, MAX_OLE_STREAM_TO_READ)
+            Dim tableBytes As Byte() = ReadStream(stg, If(fibb.IsTableStream, "1Table", "0Table"), MAX_OLE_STREAM_TO_READ)
+            Dim pieces As New ClxData()
+            If tableBytes IsNot Nothing AndAlso read_Clx(tableBytes, fibb, pieces, New PrlGroup()) > 0 Then
+                Dim text As String = Read_PieceText(docBytes, pieces, CharLimmit)
+                If GetTextContentOnly Then
+                    Ret_TextContent = text
+                    Return 0
+                End If
+                If test_Content Then ContentWRDVal += App.TextExtraction.Test_Keywords(text, Tot_RUDE_INDS)
+            End If
+            If Not SkinTestImages OrElse GetTextContentOnly Then Return 0
+
+            ' The blip store of the table stream's OfficeArt content, its blips in the WordDocument
+            ' stream at their foDelay, then the PICF blocks of the Data stream.
+            Dim blips As New BlipOffsetTable()
+            ResetArraysAndCounters(blips)
+            Dim picRate As PicEntry() = {}
+            Dim best As Integer = 0
+            If tableBytes IsNot Nothing AndAlso fibb.PicLength > 0 Then
+                Dim foDelays As Int64() = {}
+                best = Math.Max(best, read_OfficeArtDggContainer_b(tableBytes, foDelays, picRate, fibb.PicOffset, CT_STREAM, blips))
+                For Each foDelay As Int64 In foDelays
+                    If foDelay < docBytes.Length Then best = Math.Max(best, Test_BlipAt(docBytes, CInt(foDelay), picRate, WordDocument_Stream, blips))
+                Next
+            End If
+            Dim dataStream As IStream = OpenStreamOf(stg, "Data")
+            If dataStream IsNot Nothing Then
+                Dim dataBytes As Byte() = Nothing
+                ReadBytesFrom_IStream(dataStream, dataBytes, MAX_DATA_STREAM_TO_READ)
+                SeekIstream(dataStream, 0)
+                Dim lcb As Integer
+                Do
+                    Dim picfPos As Integer = lookFor_PICFAndOfficeArtData_structure(dataStream, lcb)
+                    If picfPos < 0 Then Exit Do
+                    Dim foDelay As UInt32
+                    best = Math.Max(best, Read_PICandOfficeArt(dataBytes, CUInt(picfPos), foDelay, picRate, Data_Stream, blips))
+                    If foDelay <> NO_FO_OFFSET AndAlso foDelay < docBytes.Length Then best = Math.Max(best, Test_BlipAt(docBytes, CInt(foDelay), picRate, WordDocument_Stream, blips))
+                    SeekIstream(dataStream, CLng(picfPos) + lcb)
+                Loop
+                Marshal.ReleaseComObject(dataStream)
+            End If
+            Marshal.ReleaseComObject(wordStream)
+            Return best
+        Finally
+            Marshal.ReleaseComObject(stg)
+        End Try
 
     End Function
 #Region "Blip stuff within PAP FKP"
 
     Private Function read_OfficeArtDggContainer_b(ByRef tmpBytes() As Byte, ByRef ret_foDelayArr() As Int64, ByRef aPicRate() As PicEntry, ByVal OfficeArtDggContainerOffset As Int64,
     ByVal SOURCE_STREAM As Byte, ByRef aBlipOffset As BlipOffsetTable) As Int32
+        ' The highest skin percentage of the blips in the container's blip store (-1 for none);
+        ' ret_foDelayArr gets the foDelay of each FBSE whose blip lies in the delay stream.
+        Dim recVer, recInstance, recType As UInt16, recLen As UInt32
+        Dim pos As Long = OfficeArtDggContainerOffset
+        If Read_OfficeArtRecordHeader(tmpBytes, CInt(pos), recVer, recInstance, recLen, recType) < 0 OrElse recType <> &HF000 Then Return -1
+        Dim containerEnd As Long = Math.Min(tmpBytes.Length, pos + 8 + recLen)
+        Dim foDelays As New List(Of Int64)
+        Dim best As Integer = -1
+        pos += 8
+        Do While pos + 8 <= containerEnd AndAlso Read_OfficeArtRecordHeader(tmpBytes, CInt(pos), recVer, recInstance, recLen, recType) > 0
+            If recType = RT_BStoreContainer Then
+                Dim child As Long = pos + 8, storeEnd As Long = Math.Min(containerEnd, pos + 8 + recLen)
+                Dim childLen As UInt32, childType As UInt16
+                Do While child + 8 <= storeEnd AndAlso Read_OfficeArtRecordHeader(tmpBytes, CInt(child), recVer, recInstance, childLen, childType) > 0
+                    If childType = RT_FBSE Then
+                        Dim foDelay As UInt32
+                        best = Math.Max(best, Get_OfficeArtFBSE(tmpBytes, CInt(child + 8), foDelay, childLen, aPicRate, CUInt(child), SOURCE_STREAM, aBlipOffset))
+                        If foDelay <> NO_FO_OFFSET Then foDelays.Add(foDelay)
+                    Else
+                        best = Math.Max(best, Test_BlipAt(tmpBytes, CInt(child), aPicRate, SOURCE_STREAM, aBlipOffset))
+                    End If
+                    child += 8 + childLen
+                Loop
+            End If
+            pos += 8 + recLen
+        Loop
+        ret_foDelayArr = foDelays.ToArray()
+        Return best
 
     End Function
 
@@ -306,10 +459,56 @@ Partial Module OfficeDocumentScanner
     End Function
 
     Private Sub ProccessTextArray(ByRef tmpBytes() As Byte, ByVal stepNum As Integer, ByRef inlinePicCnt As Integer, ByRef floatingPicCnt As Integer, ByRef OLEobjectCnt As Integer, ByVal RemoveFieldText As Boolean)
+        ' Drops the special characters (picture anchors are counted) and, with RemoveFieldText,
+        ' the field codes between a field's begin (0x13) and its separator (0x14).
+        Dim kept As New List(Of Byte)(tmpBytes.Length)
+        Dim fields As New Stack(Of Boolean) ' True while in a field's code
+        For i As Integer = 0 To tmpBytes.Length - stepNum Step stepNum
+            Dim ch As Integer = If(stepNum = 2, BitConverter.ToUInt16(tmpBytes, i), tmpBytes(i))
+            Select Case ch
+                Case &H13
+                    fields.Push(True)
+                Case &H14
+                    If fields.Count > 0 Then fields.Pop() : fields.Push(False)
+                Case &H15
+                    If fields.Count > 0 Then fields.Pop()
+                Case &H1
+                    inlinePicCnt += 1
+                Case &H8
+                    floatingPicCnt += 1
+                Case Else
+                    If RemoveFieldText AndAlso fields.Contains(True) Then Continue For
+                    If ch = &H7 OrElse ch = &HB OrElse ch = &HC Then ch = &H20
+                    kept.Add(CByte(ch And &HFF))
+                    If stepNum = 2 Then kept.Add(CByte(ch >> 8))
+            End Select
+        Next
+        tmpBytes = kept.ToArray()
 
     End Sub
 
     Private Function read_Clx(ByRef tmpBytes() As Byte, ByRef FIBB As FibData, ByRef Pcdt As ClxData, ByVal RgPrc As PrlGroup) As Int32
+        ' Skips the Prc records (0x01) to the Pcdt (0x02): its PlcPcd gives the pieces' character
+        ' positions, and each Pcd's fc (bit 30: compressed) is kept in PieceDescriptors().Spid.ShapeId.
+        Dim pos As Long = FIBB.ClxOffset
+        Dim clxEnd As Long = Math.Min(tmpBytes.Length, pos + FIBB.ClxLength)
+        Do While pos + 3 <= clxEnd AndAlso tmpBytes(CInt(pos)) = 1
+            pos += 3 + BitConverter.ToInt16(tmpBytes, CInt(pos + 1))
+        Loop
+        If pos + 5 > clxEnd OrElse tmpBytes(CInt(pos)) <> 2 Then Return -1
+        Dim lcb As Integer = BitConverter.ToInt32(tmpBytes, CInt(pos + 1))
+        Dim count As Integer = (lcb - 4) \ 12
+        If count <= 0 OrElse pos + 5 + lcb > tmpBytes.Length Then Return -1
+        ReDim Pcdt.PieceOffsets(count)
+        ReDim Pcdt.PieceDescriptors(count - 1)
+        For i As Integer = 0 To count
+            Pcdt.PieceOffsets(i) = BitConverter.ToUInt32(tmpBytes, CInt(pos + 5 + i * 4))
+        Next
+        For i As Integer = 0 To count - 1
+            Pcdt.PieceDescriptors(i).Spid.ShapeId = BitConverter.ToUInt32(tmpBytes, CInt(pos + 5 + (count + 1) * 4 + i * 8 + 2))
+            Pcdt.PieceDescriptors(i).Spid.IsValid = True
+        Next
+        Return count
 
     End Function
 
@@ -330,44 +529,240 @@ Partial Module OfficeDocumentScanner
     End Function
 
     Private Function ReadFIB(ByVal pStream As IStream, ByRef fibb As FibData) As Int32
+        ' The FibBase: identifier, nFib, lid and the flags (fComplex, fHasPic, fEncrypted, fWhichTblStm).
+        Dim fibBase As Byte() = Nothing
+        SeekIstream(pStream, 0)
+        If ReadBytesFrom_IStream(pStream, fibBase, 32) < 32 Then Return -1
+        fibb.Identifier = BitConverter.ToUInt16(fibBase, 0)
+        fibb.Version = BitConverter.ToUInt16(fibBase, 2)
+        fibb.Language = BitConverter.ToUInt16(fibBase, 6)
+        Dim flags As UInt16 = BitConverter.ToUInt16(fibBase, 10)
+        fibb.IsComplex = (flags And &H4) <> 0
+        fibb.HasPictures = (flags And &H8) <> 0
+        fibb.IsEncrypted = (flags And &H100) <> 0
+        fibb.IsTableStream = (flags And &H200) <> 0
+        If fibb.Identifier <> &HA5EC Then Return -1
+        Return read_FibRgFcLcb97(pStream, fibb)
 
     End Function
 
     Private Function read_FibRgFcLcb97(ByRef pStream As IStream, ByRef fibb As FibData) As Int32
+        ' After the FibBase come csw and fibRgW, cslw and fibRgLw, then cbRgFcLcb and the fc/lcb
+        ' pairs: PlcfBteChpx is pair 12, PlcfBtePapx 13, Clx 33 and DggInfo 50.
+        Dim count As Byte() = Nothing
+        Dim pos As Long = 32
+        For Each itemSize As Integer In {2, 4}
+            SeekIstream(pStream, pos)
+            If ReadBytesFrom_IStream(pStream, count, 2) < 2 Then Return -1
+            pos += 2 + BitConverter.ToUInt16(count, 0) * itemSize
+        Next
+        SeekIstream(pStream, pos)
+        If ReadBytesFrom_IStream(pStream, count, 2) < 2 OrElse BitConverter.ToUInt16(count, 0) < 51 Then Return -1
+        Dim pairs As Byte() = Nothing
+        If ReadBytesFrom_IStream(pStream, pairs, 51 * 8) < 51 * 8 Then Return -1
+        fibb.ChpxOffset = BitConverter.ToUInt32(pairs, 12 * 8) : fibb.ChpxLength = BitConverter.ToUInt32(pairs, 12 * 8 + 4)
+        fibb.PapxOffset = BitConverter.ToUInt32(pairs, 13 * 8) : fibb.PapxLength = BitConverter.ToUInt32(pairs, 13 * 8 + 4)
+        fibb.ClxOffset = BitConverter.ToUInt32(pairs, 33 * 8) : fibb.ClxLength = BitConverter.ToUInt32(pairs, 33 * 8 + 4)
+        fibb.PicOffset = BitConverter.ToUInt32(pairs, 50 * 8) : fibb.PicLength = BitConverter.ToUInt32(pairs, 50 * 8 + 4)
+        Return 0
 
     End Function
 
     Private Function lookFor_PICFAndOfficeArtData_structure(ByRef pStream As IStream, ByRef lcb As Integer) As Int32
+        ' The offset of the next PICF block from the stream's position (lcb its size), or -1.
+        Dim posPtr As IntPtr = Marshal.AllocCoTaskMem(8)
+        Dim start As Long
+        Try
+            pStream.Seek(0, STREAM_SEEK_CUR, posPtr)
+            start = Marshal.ReadInt64(posPtr)
+        Finally
+            Marshal.FreeCoTaskMem(posPtr)
+        End Try
+        Dim rest As Byte() = Nothing
+        ReadBytesFrom_IStream(pStream, rest, CInt(Math.Max(0, MAX_DATA_STREAM_TO_READ - start)))
+        For i As Integer = 0 To rest.Length - &H44
+            Dim size As Integer = BitConverter.ToInt32(rest, i), mm As Int16 = BitConverter.ToInt16(rest, i + 6)
+            If BitConverter.ToUInt16(rest, i + 4) = &H44 AndAlso size >= &H44 AndAlso size <= rest.Length - i AndAlso (mm = MM_SHAPE OrElse mm = MM_SHAPEFILE) Then
+                lcb = size
+                Return CInt(start + i)
+            End If
+        Next
+        Return -1
 
     End Function
 
     Private Function Get_OfficeArtFBSE(ByRef tmpBytes() As Byte, ByVal StarPos As Integer, ByRef ret_foDelay As UInt32, ByVal OfficeArtFBSE_recLen As UInt32, ByRef aPicRate() As PicEntry,
     ByVal OfficeArtFBSEOffset As UInt32, ByVal SOURCE_STREAM As Byte, ByRef aBlipOffset As BlipOffsetTable) As Int32
+        ' The FBSE's blip when it is embedded after the name; else its foDelay goes to ret_foDelay.
+        ret_foDelay = NO_FO_OFFSET
+        If StarPos < 0 OrElse StarPos + 36 > tmpBytes.Length Then Return -1
+        Dim embedded As Long = StarPos + 36 + tmpBytes(StarPos + 33)
+        If BitConverter.ToUInt32(tmpBytes, StarPos + 20) > 0 AndAlso embedded + 8 <= StarPos + OfficeArtFBSE_recLen Then Return Test_BlipAt(tmpBytes, CInt(embedded), aPicRate, SOURCE_STREAM, aBlipOffset)
+        ret_foDelay = BitConverter.ToUInt32(tmpBytes, StarPos + 28)
+        Return -1
 
     End Function
 
+    ''' <summary>
+    ''' True when the blip at this offset of this stream was tested before; else it is recorded as tested.
+    ''' </summary>
     Private Function HasBeenTested(ByRef aBlipOffset As BlipOffsetTable, ByVal SOURCE_STREAM As Byte, ByVal BlipOffset As UInt32) As Boolean
-        Return True
+        With aBlipOffset
+            Select Case SOURCE_STREAM
+                Case CT_STREAM : Return SeenBefore(.PrimaryCount, .PrimaryOffsets, BlipOffset)
+                Case Data_Stream : Return SeenBefore(.SecondaryCount, .SecondaryOffsets, BlipOffset)
+                Case WordDocument_Stream : Return SeenBefore(.TertiaryCount, .TertiaryOffsets, BlipOffset)
+                Case SummaryInfo_Stream : Return SeenBefore(.QuaternaryCount, .QuaternaryOffsets, BlipOffset)
+                Case Else : Return SeenBefore(.QuinaryCount, .QuinaryOffsets, BlipOffset)
+            End Select
+        End With
     End Function
 
     Private Function Test_OfficeArtBlip(ByRef tmpBytes() As Byte, ByVal startPos As Integer, ByVal recInstance As UInt16, ByVal recLen As UInt32, ByVal RecType As UInt16, ByVal BlipOffset As UInt32,
     ByRef APicRate() As PicEntry, ByVal SOURCE_STREAM As Byte, ByRef aBlipOffset As BlipOffsetTable) As Int32
+        ' A blip is tested once per stream and offset. JPEG, PNG, DIB and TIFF blips are decoded
+        ' from memory and skin-tested; metafiles are only counted. Returns the skin percentage, or -1.
+        If HasBeenTested(aBlipOffset, SOURCE_STREAM, BlipOffset) Then Return -1
+        Dim entry As New PicEntry With {.FileName = "blip" & SOURCE_STREAM & "_" & BlipOffset, .DataSize = recLen, .BlipType = CByte(Math.Max(0, CInt(RecType) - RT_BlipFirst))}
+        If APicRate Is Nothing Then APicRate = {}
+        ReDim Preserve APicRate(APicRate.Length)
+        Dim skinPerc As Integer = -1
+        Select Case RecType
+            Case RT_BlipJPEG, RT_BlipJPEGCMYK, RT_BlipPNG, RT_BlipDIB, RT_BlipTIFF
+                ' One or two 16-byte UIDs (two for the odd instance), then a tag byte, then the picture.
+                Dim headerLen As Integer = If((recInstance And 1) = 1, 33, 17)
+                Dim dataLen As Long = Math.Min(CLng(recLen) - headerLen, tmpBytes.Length - CLng(startPos) - headerLen)
+                If dataLen <= 0 Then Exit Select
+                Dim picture As Byte() = tmpBytes.Skip(startPos + headerLen).Take(CInt(dataLen)).ToArray()
+                If RecType = RT_BlipDIB AndAlso dataLen >= 40 Then
+                    ' A DIB has no file header: BM, the size, 4 reserved bytes, the offset of the pixels.
+                    Dim bitCount As Integer = BitConverter.ToUInt16(picture, 14), colours As Integer = BitConverter.ToInt32(picture, 32)
+                    If colours = 0 AndAlso bitCount <= 8 Then colours = 1 << bitCount
+                    Dim pixelsAt As Integer = 14 + BitConverter.ToInt32(picture, 0) + colours * 4 + If(BitConverter.ToInt32(picture, 16) = 3 AndAlso BitConverter.ToInt32(picture, 0) = 40, 12, 0)
+                    picture = {CByte(AscW("B"c)), CByte(AscW("M"c))}.Concat(BitConverter.GetBytes(picture.Length + 14)).Concat(New Byte(3) {}).Concat(BitConverter.GetBytes(pixelsAt)).Concat(picture).ToArray()
+                End If
+                Try
+                    Using img As System.Drawing.Image = System.Drawing.Image.FromStream(New MemoryStream(picture)), bm As New System.Drawing.Bitmap(img)
+                        Dim tp As Byte, meta As String = ""
+                        skinPerc = SkinScanning.SkinScan_via_dotnet_GdiPlus(entry.FileName, entry.Width, entry.Height, tp, False, meta, bm)
+                    End Using
+                Catch ex As Exception When TypeOf ex Is ArgumentException OrElse TypeOf ex Is ExternalException
+                    skinPerc = -1
+                End Try
+        End Select
+        APicRate(APicRate.Length - 1) = entry
+        Return skinPerc
 
     End Function
 
     Private Function Read_PICandOfficeArt(ByRef pStreamb() As Byte, ByVal PICandOfficeArtOffset As UInt32, ByRef ret_fodelay As UInt32, ByRef APicRate() As PicEntry, ByVal SOURCE_STREAM As Byte,
     ByRef aBlipOffset As BlipOffsetTable) As Int32
+        ' A PICF (lcb, cbHeader 0x44, mfpf.mm 0x64 or 0x66), the picture's name for MM_SHAPEFILE,
+        ' the shape container, then the FBSE records or blips of the picture. ret_fodelay gets the
+        ' foDelay of an FBSE whose blip lies in the WordDocument stream.
+        ret_fodelay = NO_FO_OFFSET
+        Dim pos As Long = PICandOfficeArtOffset
+        If pos + &H44 > pStreamb.Length Then Return -1
+        Dim lcb As Integer = BitConverter.ToInt32(pStreamb, CInt(pos)), mm As Int16 = BitConverter.ToInt16(pStreamb, CInt(pos + 6))
+        If BitConverter.ToUInt16(pStreamb, CInt(pos + 4)) <> &H44 OrElse lcb < &H44 OrElse (mm <> MM_SHAPE AndAlso mm <> MM_SHAPEFILE) Then Return -1
+        Dim blockEnd As Long = Math.Min(pStreamb.Length, pos + lcb)
+        pos += &H44
+        If mm = MM_SHAPEFILE AndAlso pos < blockEnd Then pos += 1 + pStreamb(CInt(pos))
+        Dim recVer, recInstance, recType As UInt16, recLen As UInt32
+        If Read_OfficeArtRecordHeader(pStreamb, CInt(pos), recVer, recInstance, recLen, recType) < 0 OrElse recType <> &HF004 Then Return -1
+        pos += 8 + recLen
+        Dim best As Integer = -1
+        Do While pos + 8 <= blockEnd AndAlso Read_OfficeArtRecordHeader(pStreamb, CInt(pos), recVer, recInstance, recLen, recType) > 0
+            If recType = RT_FBSE Then
+                Dim foDelay As UInt32
+                best = Math.Max(best, Get_OfficeArtFBSE(pStreamb, CInt(pos + 8), foDelay, recLen, APicRate, CUInt(pos), SOURCE_STREAM, aBlipOffset))
+                If foDelay <> NO_FO_OFFSET Then ret_fodelay = foDelay
+            Else
+                best = Math.Max(best, Test_BlipAt(pStreamb, CInt(pos), APicRate, SOURCE_STREAM, aBlipOffset))
+            End If
+            pos += 8 + recLen
+        Loop
+        Return best
 
     End Function
 
     Private Function ReadBytesFrom_IStream(ByRef pStream As IStream, ByRef tmpData() As Byte, ByVal NumBytesToRead As Integer) As Int32
+        ' Reads up to NumBytesToRead bytes from the stream's position; tmpData holds what was read.
+        If NumBytesToRead <= 0 Then
+            tmpData = {}
+            Return 0
+        End If
+        ReDim tmpData(NumBytesToRead - 1)
+        Dim readPtr As IntPtr = Marshal.AllocCoTaskMem(4)
+        Try
+            pStream.Read(tmpData, NumBytesToRead, readPtr)
+            Dim count As Integer = Marshal.ReadInt32(readPtr)
+            If count < NumBytesToRead Then ReDim Preserve tmpData(count - 1)
+            Return count
+        Finally
+            Marshal.FreeCoTaskMem(readPtr)
+        End Try
 
     End Function
 
     Private Function Read_OfficeArtRecordHeader(ByRef pStreamb() As Byte, ByVal startByte As Integer, ByRef recVer As UInt16, ByRef recInstance As UInt16, ByRef recLen As UInt32, ByRef RecType As UInt16) As Int32
+        ' The 8-byte OfficeArt record header: recVer (4 bits), recInstance (12 bits), recType, recLen.
+        If startByte < 0 OrElse startByte + 8 > pStreamb.Length Then Return -1
+        Dim verInstance As UInt16 = BitConverter.ToUInt16(pStreamb, startByte)
+        recVer = CUShort(verInstance And &HF)
+        recInstance = CUShort(verInstance >> 4)
+        RecType = BitConverter.ToUInt16(pStreamb, startByte + 2)
+        recLen = BitConverter.ToUInt32(pStreamb, startByte + 4)
+        Return 8
 
     End Function
 
+
+    ''' <summary>
+    ''' True when the offset is in the list already; else it is added.
+    ''' </summary>
+    Private Function SeenBefore(ByRef count As Integer, ByRef offsets() As UInt32, ByVal offset As UInt32) As Boolean
+        If offsets Is Nothing Then ReDim offsets(0)
+        For i As Integer = 0 To count - 1
+            If offsets(i) = offset Then Return True
+        Next
+        If count >= offsets.Length Then ReDim Preserve offsets(count * 2)
+        offsets(count) = offset
+        count += 1
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Tests the blip record at pos (its header included); -1 when no blip stands there.
+    ''' </summary>
+    Private Function Test_BlipAt(ByRef tmpBytes() As Byte, ByVal pos As Integer, ByRef aPicRate() As PicEntry, ByVal SOURCE_STREAM As Byte, ByRef aBlipOffset As BlipOffsetTable) As Integer
+        Dim recVer, recInstance, recType As UInt16, recLen As UInt32
+        If Read_OfficeArtRecordHeader(tmpBytes, pos, recVer, recInstance, recLen, recType) < 0 OrElse recType < RT_BlipFirst OrElse recType > &HF117 Then Return -1
+        Return Test_OfficeArtBlip(tmpBytes, pos + 8, recInstance, recLen, recType, CUInt(pos), aPicRate, SOURCE_STREAM, aBlipOffset)
+    End Function
+
+    ''' <summary>
+    ''' The document's text from its pieces (compressed pieces hold 8-bit characters at fc / 2),
+    ''' field codes and special characters left out, up to CharLimmit characters.
+    ''' </summary>
+    Private Function Read_PieceText(ByRef docBytes() As Byte, ByRef Pcdt As ClxData, ByVal CharLimmit As Integer) As String
+        Dim text As New System.Text.StringBuilder()
+        Dim inlinePics, floatingPics, oleObjects As Integer
+        For i As Integer = 0 To Pcdt.PieceDescriptors.Length - 1
+            Dim fc As UInt32 = Pcdt.PieceDescriptors(i).Spid.ShapeId
+            Dim compressed As Boolean = (fc And &H40000000UI) <> 0
+            Dim stepNum As Integer = If(compressed, 1, 2)
+            Dim start As Long = If(compressed, (fc And &H3FFFFFFFUI) \ 2, fc)
+            Dim byteCount As Long = Math.Min((CLng(Pcdt.PieceOffsets(i + 1)) - Pcdt.PieceOffsets(i)) * stepNum, docBytes.Length - start)
+            If byteCount <= 0 Then Continue For
+            Dim piece As Byte() = docBytes.Skip(CInt(start)).Take(CInt(byteCount)).ToArray()
+            ProccessTextArray(piece, stepNum, inlinePics, floatingPics, oleObjects, True)
+            text.Append(If(compressed, System.Text.Encoding.GetEncoding(28591), System.Text.Encoding.Unicode).GetString(piece))
+            If text.Length >= CharLimmit Then Exit For
+        Next
+        If text.Length > CharLimmit Then text.Length = CharLimmit
+        Return text.ToString()
+    End Function
 #End Region
 #Region "Structs for formatted disk pages"
     Public Structure FibData 'FIB variables
@@ -479,19 +874,63 @@ Partial Module OfficeDocumentScanner
     ''' Tries to check if the file is in OLE format. It uses IStorage interface to read the file
     ''' </summary>
     ''' <returns>
-    ''' 0 When can not read file
-    ''' -2 when the structure of the file is as expected, but it has no pictures,
-    ''' -1 the file is as expected contains pictures but no office art files that we can analyse;
-    ''' >0 When it has pictures</returns>
+    ''' The highest skin percentage of the pictures (0 when there are none or the file is
+    ''' encrypted); a negative code when the file can't be opened</returns>
     ''' <remarks></remarks>
     Friend Function TestPowerpointPictures(ByVal FileName As String, ByVal test_Content As Boolean, ByVal SkinTestImages As Boolean, ByRef Tot_RUDE_INDS As String, ByRef IsEncrypted As Byte, ByRef Msg As Byte,
     Optional ByVal ParsedContentRating As Integer = 0, Optional ByVal ParsedFlNameRating As Integer = 0) As Integer
+        Dim stg As IStorage = Nothing
+        Dim opened As Integer = OpenCompound(FileName, Msg, stg)
+        If opened < 0 Then Return opened
+        Try
+            If ReadStream(stg, "EncryptedSummary", 8) IsNot Nothing Then IsEncrypted = 1 : Return 0
+            Dim pictures As Byte() = ReadStream(stg, "Pictures", MAX_OLE_STREAM_TO_READ)
+            If pictures Is Nothing OrElse Not SkinTestImages Then Return 0
+            Dim blips As New BlipOffsetTable()
+            ResetArraysAndCounters(blips)
+            Dim picRate As PicEntry() = {}
+            Dim best As Integer = 0, pos As Long = 0
+            Dim recVer, recInstance, recType As UInt16, recLen As UInt32
+            Do While Read_OfficeArtRecordHeader(pictures, CInt(pos), recVer, recInstance, recLen, recType) > 0
+                best = Math.Max(best, Test_BlipAt(pictures, CInt(pos), picRate, Other_Stream, blips))
+                pos += 8 + recLen
+            Loop
+            Return best
+        Finally
+            Marshal.ReleaseComObject(stg)
+        End Try
 
     End Function
 
 
     Friend Function TestExcelPictures(ByVal FileName As String, ByVal test_Content As Boolean, ByVal SkinTestImages As Boolean, ByRef Tot_RUDE_INDS As String, ByRef IsEncrypted As Byte, ByRef Msg As Byte,
     Optional ByVal ParsedContentRating As Integer = 0, Optional ByVal ParsedFlNameRating As Integer = 0) As Integer
+        Dim stg As IStorage = Nothing
+        Dim opened As Integer = OpenCompound(FileName, Msg, stg)
+        If opened < 0 Then Return opened
+        Try
+            Dim book As IStream = If(OpenStreamOf(stg, "Workbook"), OpenStreamOf(stg, "Book"))
+            If book Is Nothing Then Msg = App.TextExtraction.DOC_MSG_UNREADABLE : Return App.TextExtraction.ERR_UNREADABLE
+            ' The MsoDrawingGroup records (0x00EB) and their Continue records (0x003C) hold one OfficeArtDggContainer.
+            Dim drawingGroup As New List(Of Byte)
+            Dim identifier, size As UInt16, inGroup As Boolean
+            SeekIstream(book, 0)
+            Do While Read_Biff_record_header(book, identifier, size) = 4
+                Dim body As Byte() = Nothing
+                If ReadBytesFrom_IStream(book, body, size) < size Then Exit Do
+                If identifier = &H2F Then IsEncrypted = 1 ' FILEPASS
+                inGroup = identifier = &HEB OrElse (inGroup AndAlso identifier = &H3C)
+                If inGroup Then drawingGroup.AddRange(body)
+            Loop
+            Marshal.ReleaseComObject(book)
+            If IsEncrypted = 1 OrElse drawingGroup.Count = 0 OrElse Not SkinTestImages Then Return 0
+            Dim blips As New BlipOffsetTable()
+            ResetArraysAndCounters(blips)
+            Dim picRate As PicEntry() = {}, foDelays As Int64() = {}
+            Return Math.Max(0, read_OfficeArtDggContainer_b(drawingGroup.ToArray(), foDelays, picRate, 0, Other_Stream, blips))
+        Finally
+            Marshal.ReleaseComObject(stg)
+        End Try
 
     End Function
 
@@ -509,10 +948,24 @@ Partial Module OfficeDocumentScanner
     End Function
 
     Private Function SeekIstream(ByRef aIStream As IStream, ByVal Pos As Int64) As Int64
+        ' Seeks to Pos from the start; returns the new position.
+        Dim posPtr As IntPtr = Marshal.AllocCoTaskMem(8)
+        Try
+            aIStream.Seek(Pos, STREAM_SEEK_SET, posPtr)
+            Return Marshal.ReadInt64(posPtr)
+        Finally
+            Marshal.FreeCoTaskMem(posPtr)
+        End Try
 
     End Function
 
     Private Function Read_Biff_record_header(ByRef pStream As IStream, ByRef Identifier As UInt16, ByRef sz As UInt16) As Int32
+        ' A BIFF record header: the record's identifier and its size; 4 when read, else -1.
+        Dim header As Byte() = Nothing
+        If ReadBytesFrom_IStream(pStream, header, 4) < 4 Then Return -1
+        Identifier = BitConverter.ToUInt16(header, 0)
+        sz = BitConverter.ToUInt16(header, 2)
+        Return 4
 
     End Function
 
@@ -547,6 +1000,7 @@ Partial Module OfficeDocumentScanner
         ''' bytes at offset 8 are not a string address.
         ''' </summary>
         Friend Function GetString() As String
+            If VariantType = 30 Then Return Marshal.PtrToStringAnsi(StringPointer) ' VT_LPSTR
             Return GetStringByIntPtr(StringPointer)
         End Function 'GetString
 

@@ -41,5 +41,71 @@ Partial Module OfficeDocumentScanner
         If ptr = IntPtr.Zero Then Return Nothing
         Return Marshal.PtrToStringUni(ptr)
     End Function
+    Private ReadOnly IID_IStorage As New Guid("0000000b-0000-0000-c000-000000000046")
+    Private ReadOnly FMTID_SummaryInformation As New Guid("F29F85E0-4FF9-1068-AB91-08002B27B3D9")
+    ''' <summary>
+    ''' Failure codes: compound files can't be opened (no ole32 here), an encrypted package.
+    ''' </summary>
+    Friend Const ERR_NO_COMPOUND_FILES As Integer = -7
+    Friend Const ERR_ENCRYPTED As Integer = -8
+
+    ''' <summary>
+    ''' Opens a compound file read-only through ole32. Returns 0, or a negative code with Msg
+    ''' telling why: not a compound file, or no ole32 on this machine.
+    ''' </summary>
+    Private Function OpenCompound(ByVal FileName As String, ByRef Msg As Byte, ByRef stg As IStorage) As Integer
+        Try
+            Dim iid As Guid = IID_IStorage
+            If StgOpenStorageEx(FileName, StorageMode.Read Or StorageMode.ShareDenyWrite, StorageFormat.Any, 0, 0, 0, iid, stg) = 0 AndAlso stg IsNot Nothing Then Return 0
+            Msg = App.TextExtraction.DOC_MSG_UNREADABLE
+            Return App.TextExtraction.ERR_UNREADABLE
+        Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+            Msg = App.TextExtraction.DOC_MSG_NO_COMPOUND_FILES
+            Return ERR_NO_COMPOUND_FILES
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The named stream of the storage; Nothing when there is none.
+    ''' </summary>
+    Private Function OpenStreamOf(ByVal stg As IStorage, ByVal name As String) As ComTypes.IStream
+        Dim stream As ComTypes.IStream = Nothing
+        Try
+            stg.OpenStream(name, IntPtr.Zero, StorageMode.Read Or StorageMode.ShareExclusive, 0, stream)
+        Catch ex As COMException
+            Return Nothing
+        End Try
+        Return stream
+    End Function
+
+    ''' <summary>
+    ''' Up to maxBytes of the named stream; Nothing when there is no such stream.
+    ''' </summary>
+    Private Function ReadStream(ByVal stg As IStorage, ByVal name As String, ByVal maxBytes As Integer) As Byte()
+        Dim stream As ComTypes.IStream = OpenStreamOf(stg, name)
+        If stream Is Nothing Then Return Nothing
+        Dim data As Byte() = Nothing
+        ReadBytesFrom_IStream(stream, data, maxBytes)
+        Marshal.ReleaseComObject(stream)
+        Return data
+    End Function
+
+    ''' <summary>
+    ''' The title, subject, author, keywords and comments of the SummaryInformation property set, one a line.
+    ''' </summary>
+    Private Function Read_SummaryInformation(ByVal stg As IStorage) As String
+        Dim sets As IPropertySetStorage = TryCast(stg, IPropertySetStorage)
+        Dim props As IPropertyStorage = Nothing
+        Dim fmtid As Guid = FMTID_SummaryInformation
+        If sets Is Nothing OrElse sets.Open(fmtid, StorageMode.Read Or StorageMode.ShareExclusive, props) <> 0 OrElse props Is Nothing Then Return ""
+        Dim values As New List(Of String)
+        For Each propId As Integer In {2, 3, 4, 5, 6}
+            Dim spec As New PropSpec With {.LowValue = 1, .HighValue = propId}
+            Dim value As New PropVariant()
+            If props.ReadMultiple(1, spec, value) = 0 Then values.Add(value.GetString())
+        Next
+        Marshal.ReleaseComObject(props)
+        Return String.Join(vbLf, values)
+    End Function
 End Module
 End Namespace

@@ -178,6 +178,19 @@ Namespace App.TextExtraction
                     Dim part As HyperTest_1.ComInterface.Office_xml_select = If(ext = "docx", HyperTest_1.ComInterface.Office_xml_select.XML_WORD, If(ext = "xlsx", HyperTest_1.ComInterface.Office_xml_select.XML_EXCEL, HyperTest_1.ComInterface.Office_xml_select.XML_POWERPOINT))
                     skinPerc = OfficeXml.Test_Office_XML(part, CompletePath, ParsedFlNameRating, SkinTestImages, SkinTestVids, TestTextContent, TestTextContent, GetTextContentOnly, tmp_area,
                                                          ret_contval, ret_rudeInds, ret_encrypted, ret_Msg, Ret_TextContent:=Ret_TextContent, CharLimmit:=CharLimmit)
+                Case "doc", "xls", "ppt"
+                    Dim flType, cataType As Byte, metaVal As Integer
+                    Dim kind As Integer = OfficeFileScanner.Test_OLeNativeCompound(CompletePath, tmp_area, SkinTestImages, SkinTestVids, TestTextContent, flType, cataType, ret_rudeInds, metaVal)
+                    If kind = OfficeFileScanner.ERR_NO_COMPOUND_FILES Then ret_Msg = DOC_MSG_NO_COMPOUND_FILES : Return kind
+                    If kind = OfficeFileScanner.ERR_ENCRYPTED Then ret_encrypted = 1 : Return 0
+                    If kind < 0 Then ret_Msg = DOC_MSG_UNREADABLE : Return kind
+                    ret_contval += metaVal
+                    Select Case App.MediaTypes.getExtFromType(flType)
+                        Case "doc" : skinPerc = OfficeFileScanner.TestWordDOC(CompletePath, TestTextContent, SkinTestImages, ret_rudeInds, ret_contval, ret_encrypted, ret_Msg, GetTextContentOnly, Ret_TextContent, CharLimmit, ParsedFlNameRating)
+                        Case "xls" : skinPerc = OfficeFileScanner.TestExcelPictures(CompletePath, TestTextContent, SkinTestImages, ret_rudeInds, ret_encrypted, ret_Msg)
+                        Case "ppt" : skinPerc = OfficeFileScanner.TestPowerpointPictures(CompletePath, TestTextContent, SkinTestImages, ret_rudeInds, ret_encrypted, ret_Msg)
+                        Case Else : skinPerc = kind ' an embedded file, already tested as a file of its own type
+                    End Select
                 Case Else
                     Dim count As Integer = Get_IFilterText(CompletePath, Ret_TextContent, CharLimmit, FileSize)
                     If count < 0 Then ret_Msg = DOC_MSG_UNREADABLE : Return ERR_UNREADABLE

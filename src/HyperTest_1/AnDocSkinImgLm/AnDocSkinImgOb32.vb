@@ -39,6 +39,11 @@ Public Module AnDocSkinImgOb32
             Select Case App.MediaTypes.getExtFromType(fileType)
                 Case "docx", "xlsx", "pptx"
                     metaVal = App.TextExtraction.Test_Keywords(OfficeXml.Read_Core_Properties(CompletePath), inds)
+                Case "doc", "xls", "ppt"
+                    Dim flType, cataType As Byte
+                    Dim kind As Integer = OfficeFileScanner.Test_OLeNativeCompound(CompletePath, Path.GetTempPath(), False, False, False, flType, cataType, inds, metaVal)
+                    If kind = OfficeFileScanner.ERR_NO_COMPOUND_FILES Then RetError = "Compound (OLE) files can't be opened on this machine" : Return kind
+                    If kind < 0 AndAlso kind <> OfficeFileScanner.ERR_ENCRYPTED Then RetError = "The document's properties can't be read: " & CompletePath : Return kind
             End Select
         Catch ex As Exception When TypeOf ex Is InvalidDataException OrElse TypeOf ex Is IOException OrElse TypeOf ex Is Xml.XmlException
             RetError = "The document's properties can't be read: " & ex.Message
