@@ -257,13 +257,30 @@ Namespace HyperTest_1.DirectShowLib
     End Class
 
     ''' <summary>
+    ''' A filter with a name and its pins.
+    ''' </summary>
+    Public MustInherit Class StubFilter
+        Implements IBaseFilter
+        Friend Name As String
+        Friend ReadOnly Pins As New List(Of StubPin)
+
+        Public Function EnumPins(ByRef ppEnum As IEnumPins) As Integer Implements IBaseFilter.EnumPins
+            ppEnum = New ItemEnum(Pins.ToArray())
+            Return S_OK
+        End Function
+
+        Public Function QueryFilterInfo(ByRef pInfo As FilterInfo) As Integer Implements IBaseFilter.QueryFilterInfo
+            pInfo.achName = Name
+            Return S_OK
+        End Function
+    End Class
+
+    ''' <summary>
     ''' The source filter of a file: one output pin for each video and audio stream ffprobe finds.
     ''' </summary>
     Friend Class SourceFilter
-        Implements IBaseFilter
+        Inherits StubFilter
         Friend ReadOnly FileName As String
-        Friend ReadOnly Name As String
-        Friend ReadOnly Pins As New List(Of StubPin)
         Friend Width As Integer
         Friend Height As Integer
         Friend Duration As Long
@@ -313,32 +330,22 @@ Namespace HyperTest_1.DirectShowLib
             Next
             Return frame
         End Function
-
-        Public Function EnumPins(ByRef ppEnum As IEnumPins) As Integer Implements IBaseFilter.EnumPins
-            ppEnum = New ItemEnum(Pins.ToArray())
-            Return S_OK
-        End Function
-
-        Public Function QueryFilterInfo(ByRef pInfo As FilterInfo) As Integer Implements IBaseFilter.QueryFilterInfo
-            pInfo.achName = Name
-            Return S_OK
-        End Function
     End Class
 
     ''' <summary>
     ''' The sample grabber: one input pin that takes the media type set on it, and a buffer that keeps the last frame.
     ''' </summary>
     Public Class SampleGrabber
-        Implements IBaseFilter, ISampleGrabber
-        Friend ReadOnly InputPin As StubPin
-        Friend Name As String = "SampleGrabber"
+        Inherits StubFilter
+        Implements ISampleGrabber
         Friend Wanted As New AMMediaType()
         Friend Source As SourceFilter
         Friend BufferSamples As Boolean
         Friend Frame As Byte()
 
         Public Sub New()
-            InputPin = New StubPin(Me, PinDirection.Input, Guid.Empty)
+            Name = "SampleGrabber"
+            Pins.Add(New StubPin(Me, PinDirection.Input, Guid.Empty))
         End Sub
 
         Public Function SetOneShot(ByVal OneShot As Boolean) As Integer Implements ISampleGrabber.SetOneShot
@@ -384,16 +391,6 @@ Namespace HyperTest_1.DirectShowLib
                 Marshal.Copy(Frame, 0, pBuffer, Frame.Length)
             End If
             pBufferSize = Frame.Length
-            Return S_OK
-        End Function
-
-        Public Function EnumPins(ByRef ppEnum As IEnumPins) As Integer Implements IBaseFilter.EnumPins
-            ppEnum = New ItemEnum(New IPin() {InputPin})
-            Return S_OK
-        End Function
-
-        Public Function QueryFilterInfo(ByRef pInfo As FilterInfo) As Integer Implements IBaseFilter.QueryFilterInfo
-            pInfo.achName = Name
             Return S_OK
         End Function
     End Class

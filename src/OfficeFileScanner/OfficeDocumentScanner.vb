@@ -417,20 +417,7 @@ Partial Module OfficeDocumentScanner
         Dim best As Integer = -1
         pos += 8
         Do While pos + 8 <= containerEnd AndAlso Read_OfficeArtRecordHeader(tmpBytes, CInt(pos), recVer, recInstance, recLen, recType) > 0
-            If recType = RT_BStoreContainer Then
-                Dim child As Long = pos + 8, storeEnd As Long = Math.Min(containerEnd, pos + 8 + recLen)
-                Dim childLen As UInt32, childType As UInt16
-                Do While child + 8 <= storeEnd AndAlso Read_OfficeArtRecordHeader(tmpBytes, CInt(child), recVer, recInstance, childLen, childType) > 0
-                    If childType = RT_FBSE Then
-                        Dim foDelay As UInt32
-                        best = Math.Max(best, Get_OfficeArtFBSE(tmpBytes, CInt(child + 8), foDelay, childLen, aPicRate, CUInt(child), SOURCE_STREAM, aBlipOffset))
-                        If foDelay <> NO_FO_OFFSET Then foDelays.Add(foDelay)
-                    Else
-                        best = Math.Max(best, Test_BlipAt(tmpBytes, CInt(child), aPicRate, SOURCE_STREAM, aBlipOffset))
-                    End If
-                    child += 8 + childLen
-                Loop
-            End If
+            If recType = RT_BStoreContainer Then best = Math.Max(best, Test_FileBlocks(tmpBytes, pos + 8, Math.Min(containerEnd, pos + 8 + recLen), foDelays, aPicRate, SOURCE_STREAM, aBlipOffset))
             pos += 8 + recLen
         Loop
         ret_foDelayArr = foDelays.ToArray()
@@ -670,18 +657,9 @@ Partial Module OfficeDocumentScanner
         If mm = MM_SHAPEFILE AndAlso pos < blockEnd Then pos += 1 + pStreamb(CInt(pos))
         Dim recVer, recInstance, recType As UInt16, recLen As UInt32
         If Read_OfficeArtRecordHeader(pStreamb, CInt(pos), recVer, recInstance, recLen, recType) < 0 OrElse recType <> &HF004 Then Return -1
-        pos += 8 + recLen
-        Dim best As Integer = -1
-        Do While pos + 8 <= blockEnd AndAlso Read_OfficeArtRecordHeader(pStreamb, CInt(pos), recVer, recInstance, recLen, recType) > 0
-            If recType = RT_FBSE Then
-                Dim foDelay As UInt32
-                best = Math.Max(best, Get_OfficeArtFBSE(pStreamb, CInt(pos + 8), foDelay, recLen, APicRate, CUInt(pos), SOURCE_STREAM, aBlipOffset))
-                If foDelay <> NO_FO_OFFSET Then ret_fodelay = foDelay
-            Else
-                best = Math.Max(best, Test_BlipAt(pStreamb, CInt(pos), APicRate, SOURCE_STREAM, aBlipOffset))
-            End If
-            pos += 8 + recLen
-        Loop
+        Dim foDelays As New List(Of Int64)
+        Dim best As Integer = Test_FileBlocks(pStreamb, pos + 8 + recLen, blockEnd, foDelays, APicRate, SOURCE_STREAM, aBlipOffset)
+        If foDelays.Count > 0 Then ret_fodelay = CUInt(foDelays.Last())
         Return best
 
     End Function
@@ -730,6 +708,26 @@ Partial Module OfficeDocumentScanner
         offsets(count) = offset
         count += 1
         Return False
+    End Function
+
+    ''' <summary>
+    ''' Tests the FBSE records and blips from pos to blockEnd; the foDelay of each FBSE whose blip
+    ''' lies in the delay stream goes to foDelays. Returns the highest skin percentage, or -1.
+    ''' </summary>
+    Private Function Test_FileBlocks(ByRef tmpBytes() As Byte, ByVal pos As Long, ByVal blockEnd As Long, ByVal foDelays As List(Of Int64), ByRef aPicRate() As PicEntry, ByVal SOURCE_STREAM As Byte, ByRef aBlipOffset As BlipOffsetTable) As Integer
+        Dim recVer, recInstance, recType As UInt16, recLen As UInt32
+        Dim best As Integer = -1
+        Do While pos + 8 <= blockEnd AndAlso Read_OfficeArtRecordHeader(tmpBytes, CInt(pos), recVer, recInstance, recLen, recType) > 0
+            If recType = RT_FBSE Then
+                Dim foDelay As UInt32
+                best = Math.Max(best, Get_OfficeArtFBSE(tmpBytes, CInt(pos + 8), foDelay, recLen, aPicRate, CUInt(pos), SOURCE_STREAM, aBlipOffset))
+                If foDelay <> NO_FO_OFFSET Then foDelays.Add(foDelay)
+            Else
+                best = Math.Max(best, Test_BlipAt(tmpBytes, CInt(pos), aPicRate, SOURCE_STREAM, aBlipOffset))
+            End If
+            pos += 8 + recLen
+        Loop
+        Return best
     End Function
 
     ''' <summary>
