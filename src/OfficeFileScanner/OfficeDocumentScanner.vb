@@ -665,7 +665,11 @@ Partial Module OfficeDocumentScanner
     End Function
 
     Private Function ReadBytesFrom_IStream(ByRef pStream As IStream, ByRef tmpData() As Byte, ByVal NumBytesToRead As Integer) As Int32
-        ' Reads up to NumBytesToRead bytes from the stream's position; tmpData holds what was read.
+        ' Reads up to NumBytesToRead bytes (no more than the stream holds) from the stream's
+        ' position; tmpData holds what was read.
+        Dim stat As ComTypes.STATSTG
+        pStream.Stat(stat, STATFLAG_NONAME)
+        NumBytesToRead = CInt(Math.Min(NumBytesToRead, stat.cbSize))
         If NumBytesToRead <= 0 Then
             tmpData = {}
             Return 0
