@@ -170,30 +170,29 @@ Friend Module FilterGraphHelper
                 WaitForPause(control)
                 Dim size As Integer = 0
                 If grabber.GetCurrentBuffer(size, IntPtr.Zero) >= 0 AndAlso size >= stride * ret_HT Then
-                    Dim buffer As IntPtr = Marshal.AllocCoTaskMem(size)
+                    ' The buffer holds bottom-up BGR rows; the Bitmap takes them top-down.
+                    Dim rows(size - 1) As Byte
+                    Dim pinned As GCHandle = GCHandle.Alloc(rows, GCHandleType.Pinned)
                     Try
-                        grabber.GetCurrentBuffer(size, buffer)
-                        ' The buffer holds bottom-up BGR rows; the Bitmap takes them top-down.
-                        Dim rows(size - 1) As Byte
-                        Marshal.Copy(buffer, rows, 0, size)
-                        Dim frame As New System.Drawing.Bitmap(ret_WD, ret_HT, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-                        Dim data As System.Drawing.Imaging.BitmapData = frame.LockBits(New System.Drawing.Rectangle(0, 0, ret_WD, ret_HT), System.Drawing.Imaging.ImageLockMode.WriteOnly, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-                        For y As Integer = 0 To ret_HT - 1
-                            Marshal.Copy(rows, (ret_HT - 1 - y) * stride, IntPtr.Add(data.Scan0, y * data.Stride), ret_WD * 3)
-                        Next
-                        frame.UnlockBits(data)
-                        Dim wd, ht As Integer, tp As Byte, meta As String = ""
-                        Dim skin As Integer = SkinScanning.SkinScan_via_dotnet_GdiPlus(CompletePath, wd, ht, tp, False, meta, frame)
-                        If skin > best Then
-                            best = skin
-                            If bestFrame IsNot Nothing Then bestFrame.Dispose()
-                            bestFrame = frame
-                        Else
-                            frame.Dispose()
-                        End If
+                        grabber.GetCurrentBuffer(size, pinned.AddrOfPinnedObject())
                     Finally
-                        Marshal.FreeCoTaskMem(buffer)
+                        pinned.Free()
                     End Try
+                    Dim frame As New System.Drawing.Bitmap(ret_WD, ret_HT, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+                    Dim data As System.Drawing.Imaging.BitmapData = frame.LockBits(New System.Drawing.Rectangle(0, 0, ret_WD, ret_HT), System.Drawing.Imaging.ImageLockMode.WriteOnly, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+                    For y As Integer = 0 To ret_HT - 1
+                        Marshal.Copy(rows, (ret_HT - 1 - y) * stride, IntPtr.Add(data.Scan0, y * data.Stride), ret_WD * 3)
+                    Next
+                    frame.UnlockBits(data)
+                    Dim wd, ht As Integer, tp As Byte, meta As String = ""
+                    Dim skin As Integer = SkinScanning.SkinScan_via_dotnet_GdiPlus(CompletePath, wd, ht, tp, False, meta, frame)
+                    If skin > best Then
+                        best = skin
+                        If bestFrame IsNot Nothing Then bestFrame.Dispose()
+                        bestFrame = frame
+                    Else
+                        frame.Dispose()
+                    End If
                 End If
                 control.Stop()
                 WaitForTransition(graph, OpTuH6MUM5iS09lkWw.TransitionState.Stopped)

@@ -245,8 +245,8 @@ Partial Module OfficeDocumentScanner
             ' a temp path with its length (4), then the data with its length (4).
             Dim native As Byte() = ReadStream(stg, ChrW(1) & "Ole10Native", MAX_OLE_STREAM_TO_READ)
             If native Is Nothing OrElse native.Length < 8 Then Return App.TextExtraction.ERR_UNREADABLE
-            Dim rest As Byte() = native.Skip(6).ToArray()
-            Dim charSize As Integer = DetectUni_orAscii_filename(rest)
+            Dim nameStart As Byte() = native.Skip(6).Take(2).ToArray()
+            Dim charSize As Integer = DetectUni_orAscii_filename(nameStart)
             Dim name As String = ReadZeroTerminated(native, 6, charSize)
             Dim pos As Integer = 6 + (name.Length + 1) * charSize
             pos += (ReadZeroTerminated(native, pos, charSize).Length + 1) * charSize + 4

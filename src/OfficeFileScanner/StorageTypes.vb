@@ -41,6 +41,7 @@ Partial Module OfficeDocumentScanner
         If ptr = IntPtr.Zero Then Return Nothing
         Return Marshal.PtrToStringUni(ptr)
     End Function
+
     Private ReadOnly IID_IStorage As New Guid("0000000b-0000-0000-c000-000000000046")
     Private ReadOnly FMTID_SummaryInformation As New Guid("F29F85E0-4FF9-1068-AB91-08002B27B3D9")
     ''' <summary>

@@ -44,28 +44,32 @@ Module ImageScanner
         Catch ex As Exception When TypeOf ex Is ArgumentException OrElse TypeOf ex Is OutOfMemoryException OrElse TypeOf ex Is IOException OrElse TypeOf ex Is Runtime.InteropServices.ExternalException
             Return ErrorDecodeFailed
         End Try
-        RetWD = BM.Width
-        RetHT = BM.Height
-        RetTp = App.MediaTypes.Get_Type_From_FileName(PathToImage)
-        If RetWD > restrictIMG_WD_large OrElse RetWD < restrictIMG_WD_small OrElse RetHT > restrictIMG_HT_large OrElse RetHT < restrictIMG_HT_small Then Return StatusFailed
-        If MetaOnly Then Return StatusOk
+        Try
+            RetWD = BM.Width
+            RetHT = BM.Height
+            RetTp = App.MediaTypes.Get_Type_From_FileName(PathToImage)
+            If RetWD > restrictIMG_WD_large OrElse RetWD < restrictIMG_WD_small OrElse RetHT > restrictIMG_HT_large OrElse RetHT < restrictIMG_HT_small Then Return StatusFailed
+            If MetaOnly Then Return StatusOk
 
-        Dim scHt, scWd As Integer
-        ConstAreaScale(RetHT, RetWD, scHt, scWd)
-        Dim skinCount As Integer = 0
-        Using scaled As New System.Drawing.Bitmap(BM, scWd, scHt)
-            Dim data As System.Drawing.Imaging.BitmapData = scaled.LockBits(New System.Drawing.Rectangle(0, 0, scWd, scHt), System.Drawing.Imaging.ImageLockMode.ReadOnly, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-            Dim pixels(data.Stride * scHt - 1) As Byte
-            Runtime.InteropServices.Marshal.Copy(data.Scan0, pixels, 0, pixels.Length)
-            scaled.UnlockBits(data)
-            For y As Integer = 0 To scHt - 1
-                For x As Integer = y * data.Stride To y * data.Stride + scWd * 3 - 1 Step 3
-                    If IsSkin(pixels(x + 2), pixels(x + 1), pixels(x)) Then skinCount += 1
+            Dim scHt, scWd As Integer
+            ConstAreaScale(RetHT, RetWD, scHt, scWd)
+            Dim skinCount As Integer = 0
+            Using scaled As New System.Drawing.Bitmap(BM, scWd, scHt)
+                Dim data As System.Drawing.Imaging.BitmapData = scaled.LockBits(New System.Drawing.Rectangle(0, 0, scWd, scHt), System.Drawing.Imaging.ImageLockMode.ReadOnly, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+                Dim pixels(data.Stride * scHt - 1) As Byte
+                Runtime.InteropServices.Marshal.Copy(data.Scan0, pixels, 0, pixels.Length)
+                scaled.UnlockBits(data)
+                For y As Integer = 0 To scHt - 1
+                    For x As Integer = y * data.Stride To y * data.Stride + scWd * 3 - 1 Step 3
+                        If IsSkin(pixels(x + 2), pixels(x + 1), pixels(x)) Then skinCount += 1
+                    Next
                 Next
-            Next
-        End Using
-        If loaded Then BM.Dispose()
-        Return CInt(100L * skinCount \ (scWd * scHt))
+            End Using
+            Return CInt(100L * skinCount \ (scWd * scHt))
+        Finally
+            ' A bitmap this function loaded is its own to release.
+            If loaded Then BM.Dispose()
+        End Try
     End Function
 
     ''' <summary>

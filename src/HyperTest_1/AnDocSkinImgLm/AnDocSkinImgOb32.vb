@@ -1,6 +1,7 @@
 Namespace HyperTest_1.AnDocSkinImgLm
 Public Module AnDocSkinImgOb32
     Friend Const ERR_NOT_A_DOCUMENT As Integer = -3
+    Private Const NoCompoundFilesMessage As String = "Compound (OLE) files can't be opened on this machine"
 
     ''' <summary>
     ''' Tests a document for flagged words and skin-coloured pictures and returns its rating; on
@@ -8,7 +9,8 @@ Public Module AnDocSkinImgOb32
     ''' </summary>
     Public Function Test_SKinDoc32(ByVal CompletePath As String, ByRef RetError As String, Optional ByRef ret_WD As Integer = 0, Optional ByRef ret_HT As Integer = 0, Optional ByVal start_fraction As Single = 0.1F, Optional ByVal target_frames As Integer = 1, Optional ByVal step_secs As Double = 2, Optional ByVal TempFolder As String = "", Optional ByRef ret_tmpName As String = "", Optional ByVal restrictVID_WD_smaller As Integer = 0, Optional ByVal restrictVID_HT_smaller As Integer = 0) As Integer
         Dim fileType As Byte
-        If Not CheckDocument(CompletePath, RetError, fileType) Then Return If(File.Exists(CompletePath), ERR_NOT_A_DOCUMENT, HyperTest_1.ZVidSkinImgLm.ERR_FILE_NOT_FOUND)
+        Dim checked As Integer = CheckDocument(CompletePath, RetError, fileType)
+        If checked < 0 Then Return checked
         Dim tmpArea As String = If(TempFolder <> "", TempFolder, If(App.TextExtraction.DefaultTempFolder <> "", App.TextExtraction.DefaultTempFolder, Path.GetTempPath()))
         Dim inds As String = "", rudeInds As String = ""
         Dim nameVal As Integer = App.TextExtraction.Test_Keywords(Path.GetFileName(CompletePath), inds)
@@ -19,7 +21,7 @@ Public Module AnDocSkinImgOb32
             Select Case msg
                 Case App.TextExtraction.DOC_MSG_BELOW_LOWER_LIMIT : RetError = "The file is smaller than the extraction lower limit"
                 Case App.TextExtraction.DOC_MSG_ABOVE_UPPER_LIMIT : RetError = "The file is larger than the extraction upper limit"
-                Case App.TextExtraction.DOC_MSG_NO_COMPOUND_FILES : RetError = "Compound (OLE) files can't be opened on this machine"
+                Case App.TextExtraction.DOC_MSG_NO_COMPOUND_FILES : RetError = NoCompoundFilesMessage
                 Case Else : RetError = "The document can't be read: " & CompletePath
             End Select
             Return skinPerc
@@ -33,7 +35,8 @@ Public Module AnDocSkinImgOb32
     ''' </summary>
     Friend Function Test_MetaDoc32(ByVal CompletePath As String, ByRef RetError As String, ByRef ret_WD As Integer, ByRef ret_HT As Integer) As Integer
         Dim fileType As Byte
-        If Not CheckDocument(CompletePath, RetError, fileType) Then Return If(File.Exists(CompletePath), ERR_NOT_A_DOCUMENT, HyperTest_1.ZVidSkinImgLm.ERR_FILE_NOT_FOUND)
+        Dim checked As Integer = CheckDocument(CompletePath, RetError, fileType)
+        If checked < 0 Then Return checked
         Dim metaVal As Integer = 0, inds As String = ""
         Try
             Select Case App.MediaTypes.getExtFromType(fileType)
@@ -42,7 +45,7 @@ Public Module AnDocSkinImgOb32
                 Case "doc", "xls", "ppt"
                     Dim flType, cataType As Byte
                     Dim kind As Integer = OfficeFileScanner.Test_OLeNativeCompound(CompletePath, Path.GetTempPath(), False, False, False, flType, cataType, inds, metaVal)
-                    If kind = OfficeFileScanner.ERR_NO_COMPOUND_FILES Then RetError = "Compound (OLE) files can't be opened on this machine" : Return kind
+                    If kind = OfficeFileScanner.ERR_NO_COMPOUND_FILES Then RetError = NoCompoundFilesMessage : Return kind
                     If kind < 0 AndAlso kind <> OfficeFileScanner.ERR_ENCRYPTED Then RetError = "The document's properties can't be read: " & CompletePath : Return kind
             End Select
         Catch ex As Exception When TypeOf ex Is InvalidDataException OrElse TypeOf ex Is IOException OrElse TypeOf ex Is Xml.XmlException
@@ -53,17 +56,18 @@ Public Module AnDocSkinImgOb32
     End Function
 
     ''' <summary>
-    ''' True for an existing file of a document type, whose file type it gives; else RetError says why.
+    ''' 0 for an existing file of a document type, whose file type it gives; else a negative code,
+    ''' and RetError says why.
     ''' </summary>
-    Private Function CheckDocument(ByVal CompletePath As String, ByRef RetError As String, ByRef fileType As Byte) As Boolean
+    Private Function CheckDocument(ByVal CompletePath As String, ByRef RetError As String, ByRef fileType As Byte) As Integer
         If Not File.Exists(CompletePath) Then
             RetError = "File not found: " & CompletePath
-            Return False
+            Return HyperTest_1.ZVidSkinImgLm.ERR_FILE_NOT_FOUND
         End If
         fileType = App.MediaTypes.Get_Type_From_FileName(CompletePath)
-        If App.MediaTypes.mediaTypeConst(fileType) = DirectShowFilters.MediaKind.HT_MEDIA_TYPE_DOC Then Return True
+        If App.MediaTypes.mediaTypeConst(fileType) = DirectShowFilters.MediaKind.HT_MEDIA_TYPE_DOC Then Return 0
         RetError = "Not a document: " & CompletePath
-        Return False
+        Return ERR_NOT_A_DOCUMENT
     End Function
 End Module
 End Namespace
