@@ -2,7 +2,8 @@ Imports System.Reflection
 Imports OfficeFileScanner
 
 ''' <summary>
-''' The parsing below the compound-file storage, on bytes the tests build (ole32 can't be had here).
+''' Word, Excel and PowerPoint binary files that LibreOffice saved, and the parsing below the
+''' compound-file storage on bytes the tests build.
 ''' </summary>
 Public Class BinaryOfficeTests
     Inherits LibraryTest
@@ -103,12 +104,19 @@ Public Class BinaryOfficeTests
     End Sub
 
     <Fact>
-    Public Sub BinaryDocumentSaysCompoundFilesCantBeOpenedHere()
+    Public Sub BinaryDocumentsGiveTheirPicturesAndWords()
+        Lib_.AddKeyword("nude", "", 0, 5, 1, 4, 1, 0, "")
+        Lib_.AddKeyword("sex", "", 0, 3, 1, 3, 2, 0, "")
         Dim err As String = ""
-        Dim doc As String = Path.Combine(Dir, "old.doc")
-        File.WriteAllBytes(doc, New Byte() {&HD0, &HCF, &H11, &HE0, &HA1, &HB1, &H1A, &HE1}.Concat(New Byte(2047) {}).ToArray())
-        Assert.Equal(OfficeDocumentScanner.ERR_NO_COMPOUND_FILES, Lib_.Test_SkinDoc64(doc, err))
-        Assert.Contains("can't be opened", err)
-        Assert.Equal(OfficeDocumentScanner.ERR_NO_COMPOUND_FILES, Lib_.Test_MetaDoc32(doc, err))
+        Assert.Equal({100, 6, 0, 100, 100}, {"skin.doc", "text.doc", "clean.doc", "skin.xls", "skin.ppt"}.Select(Function(f) Lib_.Test_SkinDoc64(Data(f), err)).ToArray())
+        Assert.Equal(App.TextExtraction.ERR_UNREADABLE, Lib_.Test_SkinDoc64(Write("text.doc", New String("x"c, 2000)), err))
+        Assert.Contains("can't be read", err)
+    End Sub
+
+    <Fact>
+    Public Sub BinaryDocumentTitleGivesItsKeyword()
+        Lib_.AddKeyword("nude", "", 0, 5, 1, 4, 1, 0, "")
+        Dim err As String = ""
+        Assert.Equal(5, Lib_.Test_MetaDoc32(Data("skin.doc"), err))
     End Sub
 End Class

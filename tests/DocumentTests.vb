@@ -62,4 +62,15 @@ Public Class DocumentTests
         Assert.Equal(ERR_OUTSIDE_LIMITS, Test_Document(App.MediaTypes.Get_Type_From_FileName(secret), secret, 2048, contval, inds, enc, msg, Extraction_Upper_Limmit:=2000))
         Assert.Equal(DOC_MSG_ABOVE_UPPER_LIMIT, msg)
     End Sub
+
+    <Fact>
+    Public Sub PdfTextThroughTheFilter()
+        Lib_.AddKeyword("nude", "", 0, 5, 1, 4, 1, 0, "")
+        Lib_.AddKeyword("sex", "", 0, 3, 1, 3, 2, 0, "")
+        Dim err As String = ""
+        Assert.Equal(8, Lib_.Test_SkinDoc64(Data("report.pdf"), err))
+        Assert.Equal(0, Lib_.Test_SkinDoc64(Data("weather.pdf"), err))
+        ' A file PdfPig can't open is read as its own text.
+        Assert.Equal(5, Lib_.Test_SkinDoc64(Write("plain.pdf", New String("x"c, 1100) & " nude"), err))
+    End Sub
 End Class

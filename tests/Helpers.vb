@@ -21,6 +21,13 @@ Public MustInherit Class LibraryTest
         Return p
     End Function
 
+    ''' <summary>
+    ''' A file kept under tests/data, made once with LibreOffice.
+    ''' </summary>
+    Protected Shared Function Data(ByVal name As String) As String
+        Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", name)
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Lib_.Unload_lib()
         Directory.Delete(Dir, True)

@@ -55,17 +55,19 @@ Namespace FilterLoading
         Private Const IFILTER_INIT_FLAGS As Integer = &H1 Or &H2 Or &H4 Or &H10
 
         ''' <summary>
-        ''' The file's IFilter, initialised; Nothing when Windows has none for it or query.dll can't be loaded.
+        ''' The file's IFilter, initialised; where query.dll can't be loaded, the PdfPig stand-in for a
+        ''' PDF. Nothing when there is none for the file, or it fails to initialise.
         ''' </summary>
         Friend Function LoadFilter(ByVal fileName As String) As HyperTest_1.EPocalipse.IFilter.IFilter
             Dim unk As Object = Nothing
             Try
                 If LoadIFilter(fileName, IntPtr.Zero, unk) <> 0 Then Return Nothing
-                Dim filter As HyperTest_1.EPocalipse.IFilter.IFilter = TryCast(unk, HyperTest_1.EPocalipse.IFilter.IFilter)
-                Dim flags As Integer
-                If filter IsNot Nothing AndAlso filter.Init(IFILTER_INIT_FLAGS, 0, IntPtr.Zero, flags) = 0 Then Return filter
             Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+                If App.MediaTypes.getExtension(fileName) = "pdf" Then unk = New PdfFilt.PdfFilter(fileName)
             End Try
+            Dim filter As HyperTest_1.EPocalipse.IFilter.IFilter = TryCast(unk, HyperTest_1.EPocalipse.IFilter.IFilter)
+            Dim flags As Integer
+            If filter IsNot Nothing AndAlso filter.Init(IFILTER_INIT_FLAGS, 0, IntPtr.Zero, flags) = 0 Then Return filter
             If unk IsNot Nothing AndAlso Marshal.IsComObject(unk) Then Marshal.ReleaseComObject(unk)
             Return Nothing
         End Function

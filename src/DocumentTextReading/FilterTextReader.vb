@@ -23,7 +23,7 @@ Friend Class FilterTextReader
         If disposing AndAlso Not Me._disposed Then
             If Me._filter IsNot Nothing Then
                 ' The COM filter is released before the file reader is disposed.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Me._filter)
+                If System.Runtime.InteropServices.Marshal.IsComObject(Me._filter) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(Me._filter)
                 Me._filter = Nothing
                 GC.SuppressFinalize(Me)
             End If

@@ -225,7 +225,7 @@ Partial Module OfficeDocumentScanner
     ''' </param>
     ''' <returns>0 for a Word, Excel or PowerPoint file (FL_TYPE tells which); for an embedded
     ''' file (Ole10Native), the rating of its own test; ERR_ENCRYPTED for an encrypted package;
-    ''' ERR_NO_COMPOUND_FILES where ole32 can't be loaded; otherwise ERR_UNREADABLE</returns>
+    ''' otherwise ERR_UNREADABLE</returns>
     ''' <remarks></remarks>
     Friend Function Test_OLeNativeCompound(ByVal FileName As String, ByVal tmp_area As String, ByVal SkinTestImages As Boolean, ByVal SkinTestVids As Boolean, ByVal test_fl_names As Boolean, ByRef FL_TYPE As Byte,
     ByRef CATA_TYPE As Byte, ByRef RUDE_INDS As String, ByRef SUSP_META_VAL As Integer, Optional ByVal ChangeFoundKey As Boolean = False) As Integer
@@ -275,7 +275,7 @@ Partial Module OfficeDocumentScanner
                 File.Delete(tmpFile)
             End Try
         Finally
-            Marshal.ReleaseComObject(stg)
+            ReleaseCom(stg)
         End Try
 
     End Function
@@ -394,12 +394,12 @@ Partial Module OfficeDocumentScanner
                     If foDelay <> NO_FO_OFFSET AndAlso foDelay < docBytes.Length Then best = Math.Max(best, Test_BlipAt(docBytes, CInt(foDelay), picRate, WordDocument_Stream, blips))
                     SeekIstream(dataStream, CLng(picfPos) + lcb)
                 Loop
-                Marshal.ReleaseComObject(dataStream)
+                ReleaseCom(dataStream)
             End If
-            Marshal.ReleaseComObject(wordStream)
+            ReleaseCom(wordStream)
             Return best
         Finally
-            Marshal.ReleaseComObject(stg)
+            ReleaseCom(stg)
         End Try
 
     End Function
@@ -899,7 +899,7 @@ Partial Module OfficeDocumentScanner
             Loop
             Return best
         Finally
-            Marshal.ReleaseComObject(stg)
+            ReleaseCom(stg)
         End Try
 
     End Function
@@ -924,14 +924,14 @@ Partial Module OfficeDocumentScanner
                 inGroup = identifier = &HEB OrElse (inGroup AndAlso identifier = &H3C)
                 If inGroup Then drawingGroup.AddRange(body)
             Loop
-            Marshal.ReleaseComObject(book)
+            ReleaseCom(book)
             If IsEncrypted = 1 OrElse drawingGroup.Count = 0 OrElse Not SkinTestImages Then Return 0
             Dim blips As New BlipOffsetTable()
             ResetArraysAndCounters(blips)
             Dim picRate As PicEntry() = {}, foDelays As Int64() = {}
             Return Math.Max(0, read_OfficeArtDggContainer_b(drawingGroup.ToArray(), foDelays, picRate, 0, Other_Stream, blips))
         Finally
-            Marshal.ReleaseComObject(stg)
+            ReleaseCom(stg)
         End Try
 
     End Function

@@ -45,26 +45,33 @@ Partial Module OfficeDocumentScanner
     Private ReadOnly IID_IStorage As New Guid("0000000b-0000-0000-c000-000000000046")
     Private ReadOnly FMTID_SummaryInformation As New Guid("F29F85E0-4FF9-1068-AB91-08002B27B3D9")
     ''' <summary>
-    ''' Failure codes: compound files can't be opened (no ole32 here), an encrypted package.
+    ''' The failure code of an encrypted package.
     ''' </summary>
-    Friend Const ERR_NO_COMPOUND_FILES As Integer = -7
     Friend Const ERR_ENCRYPTED As Integer = -8
 
     ''' <summary>
-    ''' Opens a compound file read-only through ole32. Returns 0, or a negative code with Msg
-    ''' telling why: not a compound file, or no ole32 on this machine.
+    ''' Opens a compound file read-only through ole32, or through the OpenMcdf stand-in where ole32
+    ''' can't be loaded. Returns 0, or ERR_UNREADABLE with Msg set when it is not a compound file.
     ''' </summary>
     Private Function OpenCompound(ByVal FileName As String, ByRef Msg As Byte, ByRef stg As IStorage) As Integer
+        Dim hr As Integer
         Try
             Dim iid As Guid = IID_IStorage
-            If StgOpenStorageEx(FileName, StorageMode.Read Or StorageMode.ShareDenyWrite, StorageFormat.Any, 0, 0, 0, iid, stg) = 0 AndAlso stg IsNot Nothing Then Return 0
-            Msg = App.TextExtraction.DOC_MSG_UNREADABLE
-            Return App.TextExtraction.ERR_UNREADABLE
+            hr = StgOpenStorageEx(FileName, StorageMode.Read Or StorageMode.ShareDenyWrite, StorageFormat.Any, 0, 0, 0, iid, stg)
         Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
-            Msg = App.TextExtraction.DOC_MSG_NO_COMPOUND_FILES
-            Return ERR_NO_COMPOUND_FILES
+            hr = Ole32.StgOpenStorageEx(FileName, stg)
         End Try
+        If hr = 0 AndAlso stg IsNot Nothing Then Return 0
+        Msg = App.TextExtraction.DOC_MSG_UNREADABLE
+        Return App.TextExtraction.ERR_UNREADABLE
     End Function
+
+    ''' <summary>
+    ''' Releases a COM object; the stand-in's managed objects need no release.
+    ''' </summary>
+    Private Sub ReleaseCom(ByVal o As Object)
+        If o IsNot Nothing AndAlso Marshal.IsComObject(o) Then Marshal.ReleaseComObject(o)
+    End Sub
 
     ''' <summary>
     ''' The named stream of the storage; Nothing when there is none.
@@ -87,7 +94,7 @@ Partial Module OfficeDocumentScanner
         If stream Is Nothing Then Return Nothing
         Dim data As Byte() = Nothing
         ReadBytesFrom_IStream(stream, data, maxBytes)
-        Marshal.ReleaseComObject(stream)
+        ReleaseCom(stream)
         Return data
     End Function
 
@@ -105,7 +112,7 @@ Partial Module OfficeDocumentScanner
             Dim value As New PropVariant()
             If props.ReadMultiple(1, spec, value) = 0 Then values.Add(value.GetString())
         Next
-        Marshal.ReleaseComObject(props)
+        ReleaseCom(props)
         Return String.Join(vbLf, values)
     End Function
 End Module

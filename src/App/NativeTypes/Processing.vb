@@ -150,7 +150,6 @@ Namespace App.TextExtraction
         Friend Const DOC_MSG_BELOW_LOWER_LIMIT As Byte = 1
         Friend Const DOC_MSG_ABOVE_UPPER_LIMIT As Byte = 2
         Friend Const DOC_MSG_UNREADABLE As Byte = 3
-        Friend Const DOC_MSG_NO_COMPOUND_FILES As Byte = 4
         Friend Const ERR_OUTSIDE_LIMITS As Integer = -5
         Friend Const ERR_UNREADABLE As Integer = -6
 #Region "IFilterTest"
@@ -181,7 +180,6 @@ Namespace App.TextExtraction
                 Case "doc", "xls", "ppt"
                     Dim flType, cataType As Byte, metaVal As Integer
                     Dim kind As Integer = OfficeFileScanner.Test_OLeNativeCompound(CompletePath, tmp_area, SkinTestImages, SkinTestVids, TestTextContent, flType, cataType, ret_rudeInds, metaVal)
-                    If kind = OfficeFileScanner.ERR_NO_COMPOUND_FILES Then ret_Msg = DOC_MSG_NO_COMPOUND_FILES : Return kind
                     If kind = OfficeFileScanner.ERR_ENCRYPTED Then ret_encrypted = 1 : Return 0
                     If kind < 0 Then ret_Msg = DOC_MSG_UNREADABLE : Return kind
                     ret_contval += metaVal

@@ -1,7 +1,6 @@
 Namespace HyperTest_1.AnDocSkinImgLm
 Public Module AnDocSkinImgOb32
     Friend Const ERR_NOT_A_DOCUMENT As Integer = -3
-    Private Const NoCompoundFilesMessage As String = "Compound (OLE) files can't be opened on this machine"
 
     ''' <summary>
     ''' Tests a document for flagged words and skin-coloured pictures and returns its rating; on
@@ -21,7 +20,6 @@ Public Module AnDocSkinImgOb32
             Select Case msg
                 Case App.TextExtraction.DOC_MSG_BELOW_LOWER_LIMIT : RetError = "The file is smaller than the extraction lower limit"
                 Case App.TextExtraction.DOC_MSG_ABOVE_UPPER_LIMIT : RetError = "The file is larger than the extraction upper limit"
-                Case App.TextExtraction.DOC_MSG_NO_COMPOUND_FILES : RetError = NoCompoundFilesMessage
                 Case Else : RetError = "The document can't be read: " & CompletePath
             End Select
             Return skinPerc
@@ -45,7 +43,6 @@ Public Module AnDocSkinImgOb32
                 Case "doc", "xls", "ppt"
                     Dim flType, cataType As Byte
                     Dim kind As Integer = OfficeFileScanner.Test_OLeNativeCompound(CompletePath, Path.GetTempPath(), False, False, False, flType, cataType, inds, metaVal)
-                    If kind = OfficeFileScanner.ERR_NO_COMPOUND_FILES Then RetError = NoCompoundFilesMessage : Return kind
                     If kind < 0 AndAlso kind <> OfficeFileScanner.ERR_ENCRYPTED Then RetError = "The document's properties can't be read: " & CompletePath : Return kind
             End Select
         Catch ex As Exception When TypeOf ex Is InvalidDataException OrElse TypeOf ex Is IOException OrElse TypeOf ex Is Xml.XmlException
