@@ -58,7 +58,7 @@ Namespace PdfFilt
         ''' FILTER_S_LAST_TEXT when they end it, FILTER_E_NO_MORE_TEXT when nothing is left.
         ''' </summary>
         Public Function GetText(ByRef pcwcBuffer As Integer, ByVal awcBuffer() As Char) As Integer Implements IFilter.GetText
-            If _chunk < 0 OrElse _chunk >= _pages.Count OrElse _taken >= _pages(_chunk).Length Then Return FILTER_E_NO_MORE_TEXT
+            If _chunk < 0 OrElse _taken >= _pages(_chunk).Length Then Return FILTER_E_NO_MORE_TEXT
             pcwcBuffer = Math.Min(pcwcBuffer, _pages(_chunk).Length - _taken)
             _pages(_chunk).CopyTo(_taken, awcBuffer, 0, pcwcBuffer)
             _taken += pcwcBuffer
