@@ -70,7 +70,14 @@ Friend Class FilterTextReader
 
         Me._disposed = False
         ' ReadWrite sharing lets the file open even while another process holds it for writing.
-        Dim infile As System.IO.FileStream = New System.IO.FileStream(fileName, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite)
+        Dim infile As System.IO.FileStream
+        Try
+            infile = New System.IO.FileStream(fileName, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite)
+        Catch
+            ' The filter already loaded is released before the failure goes on to the caller.
+            Me.Dispose(True)
+            Throw
+        End Try
         Me._reader = New NativeRecord(infile)
         Me._init = True
         Me._chunk = New Char(1023) {}

@@ -1205,11 +1205,11 @@ ComImport()>
     ''' fields changes what lands in each one.
     ''' </summary>
     Friend Structure StatStorageData
-        Friend ClassId As Guid
         Friend Signature As Guid
+        Friend ClassId As Guid
         Friend Attributes As Integer
-        Friend CreationTime As Long 'Date and time when this property set was created  FILETIME 8 bytes
         Friend ModifiedTime As Long 'Date and time when this property set was last modified FILETIME 8 bytes
+        Friend CreationTime As Long 'Date and time when this property set was created  FILETIME 8 bytes
         Friend AccessedTime As Long
         Friend StreamSize As Int32
     End Structure
