@@ -1,5 +1,3 @@
-Imports HyperTest_1.All_lm
-
 Namespace HyperTest_1.SkinImg32
 Public Module SkinDetOb
 

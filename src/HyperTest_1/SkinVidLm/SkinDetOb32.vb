@@ -1,9 +1,3 @@
-Imports HyperTest_1.All_lm
-
-
-Imports HyperTest_1.EPocalipse.IFilter
-
-
 Namespace HyperTest_1.SkinVidLm
 Public Module SkinDetOb32
 

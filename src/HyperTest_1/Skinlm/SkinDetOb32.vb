@@ -1,5 +1,3 @@
-Imports HyperTest_1.All_lm
-
 Namespace HyperTest_1.Skinlm
 Public Module SkinDetOb32
 
