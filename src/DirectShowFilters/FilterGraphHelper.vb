@@ -114,7 +114,7 @@ Friend Module FilterGraphHelper
 
         ' Always returns S_OK. RetError and the ByRef outputs are not assigned here, so callers
         ' keep whatever values they passed in.
-        Return CInt(S_OK)
+        Return S_OK
 
     End Function
     ' ////////////////////////////////////////////////////////////////////////////////
@@ -263,7 +263,7 @@ Friend Module FilterGraphHelper
                                        ) As Integer
 
         ' Always returns S_OK and leaves every ByRef argument as passed.
-        Return CInt(S_OK)
+        Return S_OK
 
     End Function
 

@@ -5,8 +5,8 @@ Module ImageScanner
     ''' Failure codes are negative and success is positive; -150 marks a decode failure separately
     ''' from the general -1.
     ''' </summary>
-    Friend Const ErrorDecodeFailed As Integer = (0 - 150)
-    Friend Const StatusFailed As Integer = (0 - 1)
+    Friend Const ErrorDecodeFailed As Integer = -150
+    Friend Const StatusFailed As Integer = -1
     Friend Const StatusOk As Integer = 1
    
     ''' <summary>
