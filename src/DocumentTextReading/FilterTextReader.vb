@@ -40,8 +40,8 @@ Friend Class FilterTextReader
     ''' The text chunks of the IFilter where there is one, else the file's own text. _init is True
     ''' while the next chunk is still to be fetched.
     ''' </summary>
-    Public Overrides Function Read(ByVal array__1 As Char(), ByVal offset As Integer, ByVal count As Integer) As Integer
-        If Me._filter Is Nothing Then Return Me._reader.Read(array__1, offset, count)
+    Public Overrides Function Read(ByVal buffer As Char(), ByVal offset As Integer, ByVal count As Integer) As Integer
+        If Me._filter Is Nothing Then Return Me._reader.Read(buffer, offset, count)
         Const CHUNK_TEXT As Integer = 1
         Const FILTER_S_LAST_TEXT As Integer = &H41709
         Dim total As Integer = 0
@@ -58,7 +58,7 @@ Friend Class FilterTextReader
                 Me._init = True
                 Continue Do
             End If
-            System.Array.Copy(Me._chunk, 0, array__1, offset + total, length)
+            System.Array.Copy(Me._chunk, 0, buffer, offset + total, length)
             total += length
             If hr = FILTER_S_LAST_TEXT Then Me._init = True
         Loop
